@@ -1,0 +1,12 @@
+namespace PluralEyesVegas9
+{
+    using System;
+
+    public class RegKeyMissingException : Exception
+    {
+        public RegKeyMissingException()
+        {
+        }
+
+    }  // end class RegKeyMissingException
+}
