@@ -1,0 +1,23 @@
+#!/usr/bin/env bash
+# Builds every part and the stand-ins in stubs/, then runs every test (see README.md).
+# Needs mono, gcc and the .NET SDK; the Windows Forms tests need a DISPLAY (Xvfb).
+set -euo pipefail
+cd "$(dirname "$0")"
+export MONO_IOMAP=all
+
+# the native stand-ins
+gcc -shared -fPIC -O2 -o stubs/filechck/libfilechck.so stubs/filechck/filechck.c
+gcc -shared -fPIC -O2 -o stubs/hydra/libhydra.so stubs/hydra/*.c -lm
+
+# every part, its stand-ins and its tests
+for project in 001_ControlActivation/tests 002_PluralEyesVegas9/tests 003_PluralEyesEdius/src; do
+  dotnet build "$project" -nologo -v q
+done
+
+runner=$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe
+status=0
+for tests in 001_ControlActivation/tests/bin/Debug/net48/ControlActivation.Tests.dll \
+             002_PluralEyesVegas9/tests/bin/Debug/net48/PluralEyesVegas9.Tests.dll; do
+  mono "$runner" "$tests" -parallel none || status=1
+done
+exit $status
