@@ -8,6 +8,7 @@ using System.Threading;
 using System.Runtime.InteropServices;
 using System.Windows.Threading;
 using PluralEyesPremiere;
+using PluralEyesVegas9;
 using System.Diagnostics;
 
 namespace PluralEyesEdius
