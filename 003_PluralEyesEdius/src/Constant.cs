@@ -8,11 +8,11 @@ namespace PluralEyesPremiere
     {
         public enum PPMSG_PHASE
         {
-            PPMSG_PHASE_PROGRESS = 0x00010000,
-            PPMSG_PHASE_AUDIO = 0x00020000,
-            PPMSG_PHASE_FINISHED = 0x00030000,
-            PPMSG_PHASE_ERROR = 0x00040000,
-            PPMSG_PHASE_ERROR2 = 0x00050000
+            PPMSG_PHASE_PROGRESS = 0x00100000,
+            PPMSG_PHASE_AUDIO = 0x00200000,
+            PPMSG_PHASE_FINISHED = 0x00300000,
+            PPMSG_PHASE_ERROR = 0x00400000,
+            PPMSG_PHASE_ERROR2 = 0x00500000
         }
 
         public enum PPMSG_ERROR

@@ -44,10 +44,10 @@ namespace MGDFCPOM
     {
         // The status word: the phase in the bits of 0x0fff0000, the stage or error code in those
         // of 0x000fffff. The program's Constant class holds the same values.
-        private const int PPMSG_PHASE_PROGRESS = 0x00010000;
-        private const int PPMSG_PHASE_AUDIO = 0x00020000;
-        private const int PPMSG_PHASE_FINISHED = 0x00030000;
-        private const int PPMSG_PHASE_ERROR = 0x00040000;
+        private const int PPMSG_PHASE_PROGRESS = 0x00100000;
+        private const int PPMSG_PHASE_AUDIO = 0x00200000;
+        private const int PPMSG_PHASE_FINISHED = 0x00300000;
+        private const int PPMSG_PHASE_ERROR = 0x00400000;
         // Error codes are the engine's results: 1 error, 2 no clips, 3 cancelled.
         private const int HYDRA_ERROR = 1;
         private const int HYDRA_NOCLIPS = 2;
@@ -113,8 +113,15 @@ namespace MGDFCPOM
             worker.Start();
         }
 
+        /// <summary>
+        /// Collects the clips, runs the engine and moves the clips; at the end it calls back
+        /// FINISHED, or ERROR with the engine's code (CANCELED when asked to stop) and a message,
+        /// having first deleted the work folder of a sync that did not finish.
+        /// </summary>
         private void Sync(int chronological, int level, int markers, int hard, MGprogressCallback callback)
         {
+            int status = PPMSG_PHASE_ERROR | HYDRA_ERROR;
+            string message = null;
             try
             {
                 Report(callback, 0f, PPMSG_PHASE_AUDIO, null);
@@ -136,24 +143,25 @@ namespace MGDFCPOM
 
                 if (result == HYDRA_CANCELED || m_Xmeml.Cancelled)
                 {
-                    Report(callback, -1f, PPMSG_PHASE_ERROR | HYDRA_CANCELED, null);
+                    status = PPMSG_PHASE_ERROR | HYDRA_CANCELED;
                 }
                 else if (result == HYDRA_ERROR)
                 {
-                    Report(callback, -1f, PPMSG_PHASE_ERROR | result, NativeMethods.FromZ(lastError));
+                    message = NativeMethods.FromZ(lastError);
                 }
                 else if (result == HYDRA_NOCLIPS)
                 {
-                    Report(callback, -1f, PPMSG_PHASE_ERROR | result, "No clips were found to sync");
+                    status = PPMSG_PHASE_ERROR | HYDRA_NOCLIPS;
+                    message = "No clips were found to sync";
                 }
                 else if (result != 0 && result != HYDRA_OVERLAPS && result != HYDRA_CHRONOLOGY)
                 {
-                    Report(callback, -1f, PPMSG_PHASE_ERROR | HYDRA_ERROR, "An unexpected error occurred in the sync engine");
+                    message = "An unexpected error occurred in the sync engine";
                 }
                 else
                 {
                     Move(NativeMethods.FromZ(results), clips);
-                    string message = null;
+                    status = PPMSG_PHASE_FINISHED;
                     if (result == HYDRA_OVERLAPS)
                     {
                         message = "Overlapping clips were found and treated as unsynced";
@@ -162,14 +170,18 @@ namespace MGDFCPOM
                     {
                         message = "Some clips would have been out of order and were treated as unsynced";
                     }
-                    Report(callback, 1f, PPMSG_PHASE_FINISHED, message);
                 }
             }
             catch (Exception ex)
             {
                 MGXmeml.LogMessage("MGDFCPOM: sync error " + ex + "\n");
-                Report(callback, -1f, PPMSG_PHASE_ERROR | HYDRA_ERROR, ex.Message);
+                message = ex.Message;
             }
+            if (status != PPMSG_PHASE_FINISHED)
+            {
+                m_Xmeml.CleanDelete();
+            }
+            Report(callback, status == PPMSG_PHASE_FINISHED ? 1f : -1f, status, message);
         }
 
         /// <summary>
@@ -228,16 +240,17 @@ namespace MGDFCPOM
 
         /// <summary>
         /// Reads the engine's groups (per clip: ID, a spare line, track, index, offset in
-        /// milliseconds, drift) and moves each group's clip items so that they keep the offsets
-        /// found from the group's earliest clip, which stays where it is. Clip items linked to a
-        /// moved one (its video, its other channels) move with it.
+        /// milliseconds of its file's start in the group, drift) and moves each group's clip items
+        /// so that their in points keep the offsets found from the group's earliest clip, which
+        /// stays where it is. Clip items linked to a moved one (its video, its other channels)
+        /// move with it.
         /// </summary>
         private void Move(string results, Dictionary<Guid, XmlElement> clips)
         {
             bool ntsc;
             int timebase;
             Rate(m_Element, false, 25, out ntsc, out timebase);
-            double framesPerMs = (ntsc ? timebase * 1000.0 / 1001.0 : timebase) / 1000.0;
+            double framesPerMs = FramesPerMs(ntsc, timebase);
             Dictionary<XmlElement, long> shifts = new Dictionary<XmlElement, long>();
             using (StringReader reader = new StringReader(results))
             {
@@ -249,11 +262,16 @@ namespace MGDFCPOM
                     List<double> offsets = new List<double>();
                     for (int c = 0; c < numClips; c++)
                     {
-                        items.Add(clips[new Guid(reader.ReadLine())]);
+                        XmlElement item = clips[new Guid(reader.ReadLine())];
                         reader.ReadLine();
                         reader.ReadLine();
                         reader.ReadLine();
-                        offsets.Add(double.Parse(reader.ReadLine(), NumberStyles.Float, CultureInfo.InvariantCulture));
+                        bool clipNtsc;
+                        int clipTimebase;
+                        Rate(item, ntsc, timebase, out clipNtsc, out clipTimebase);
+                        items.Add(item);
+                        offsets.Add(double.Parse(reader.ReadLine(), NumberStyles.Float, CultureInfo.InvariantCulture)
+                            + Frames(item, "in") / FramesPerMs(clipNtsc, clipTimebase));
                         reader.ReadLine();
                     }
                     if (numClips == 0)
@@ -323,6 +341,11 @@ namespace MGDFCPOM
             string sNtsc = rate == null ? null : MGXmeml.Text(rate, "ntsc");
             timebase = sTimebase == null ? defaultTimebase : int.Parse(sTimebase, CultureInfo.InvariantCulture);
             ntsc = sNtsc == null ? defaultNtsc : string.Equals(sNtsc, "TRUE", StringComparison.OrdinalIgnoreCase);
+        }
+
+        private static double FramesPerMs(bool ntsc, int timebase)
+        {
+            return (ntsc ? timebase * 1000.0 / 1001.0 : timebase) / 1000.0;
         }
 
         private static long Frames(XmlElement item, string name)
