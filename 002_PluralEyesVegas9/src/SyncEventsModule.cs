@@ -48,7 +48,7 @@ namespace PluralEyesVegas9
         private string _resultsToString = null;
         protected bool _skipHydra2 = false;
 
-        private readonly CustomCommand _myToolCommand = new CustomCommand(CommandCategory.Tools, "PluralEyesCommand");
+        internal readonly CustomCommand _myToolCommand = new CustomCommand(CommandCategory.Tools, "PluralEyesCommand");
 
         protected List<TrackEvent> _selectedEvents = null;
         protected SyncProgressForm _syncProgressForm;

@@ -145,7 +145,7 @@ namespace PluralEyesVegas9
                 _progressPrevious = _progressCurrent;
                 this._worker.ReportProgress(this._progressCurrent);
             }
-            return 0;
+            return this._cancelled ? 1 : 0;
         }
 
         public delegate void DoUpdateFormText(string theText);
