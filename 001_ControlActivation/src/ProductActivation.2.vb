@@ -151,7 +151,7 @@ Partial Public Class ProductActivation
     End Sub
 
 
-    Private Sub picVendorLogo_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub picVendorLogo_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles picVendorLogo.Click
         Try
             System.Diagnostics.Process.Start(My.MySettings.Default.Application_Website_URL)
 
@@ -641,21 +641,21 @@ Partial Public Class ProductActivation
     End Sub
 
     'copy to clipboard
-    Private Sub btnCopy_InstallationID_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub btnCopy_InstallationID_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCopy_InstallationID.Click
         ' Passing True keeps the text on the clipboard after the application exits.
         Clipboard.SetDataObject(txtInstallationID.Text, True)
 
     End Sub
 
-    Private Sub btnCopy_RemovalCode_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub btnCopy_RemovalCode_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCopy_RemovalCode.Click
         Clipboard.SetDataObject(txtRemovalCode.Text, True)
     End Sub
 
-    Private Sub btnCopy_InstallationID2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub btnCopy_InstallationID2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCopy_InstallationID2.Click
         Clipboard.SetDataObject(txtInstallationID2.Text, True)
     End Sub
 
-    Private Sub lnklblManualDeactivation_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs)
+    Private Sub lnklblManualDeactivation_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnklblManualDeactivation.LinkClicked
         ' Activation methods 0 and 2 use screen 9, and 1 and 3 use screen 12. Any other value
         ' keeps the current mode, but the screen is still set up again.
         Select Case workGetActivationMethod

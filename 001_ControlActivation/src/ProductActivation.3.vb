@@ -22,7 +22,7 @@ Partial Public Class ProductActivation
 		ExportCertificate
 	End Enum
 
-	Private Sub btnRemove_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+	Private Sub btnRemove_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRemove.Click
 		' Removal goes ahead only when the user answers Yes.
 		Dim resp = MessageBox.Show("Are you sure?", My.Settings.CA_Information, MessageBoxButtons.YesNo)
 		If resp = Windows.Forms.DialogResult.Yes Then
@@ -75,7 +75,7 @@ Partial Public Class ProductActivation
 			End If
 		End If
 	End Sub
-	Private Sub lnklblManualUnlock_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs)
+	Private Sub lnklblManualUnlock_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnklblManualUnlock.LinkClicked
 		ScreenMode = Mode.ManualActivation
 		ScreenSetup()
 	End Sub
@@ -86,7 +86,7 @@ Partial Public Class ProductActivation
 		e.Cancel = True
 	End Sub
 
-	Private Sub btnPaste2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+	Private Sub btnPaste2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnPaste2.Click
 		If Clipboard.GetDataObject.GetDataPresent(DataFormats.Text) Then
 			' The pasted text replaces the whole field. Nothing happens when the clipboard holds
 			' no text.
@@ -112,7 +112,7 @@ Partial Public Class ProductActivation
 			Display_LicenseCode = pLicenseCode
 		End If
 	End Function
-	Private Sub btnAlreadyRegistered_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+	Private Sub btnAlreadyRegistered_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAlreadyRegistered.Click
 		Dim pUsername As String = txtRegisteredUsername.Text.Trim
 		Dim pPassword As String = txtRegisteredPassword.Text.Trim
 		If pUsername = "" Then
@@ -178,7 +178,7 @@ Partial Public Class ProductActivation
 	End Sub
 
 
-	Private Sub btnRegisterNow_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+	Private Sub btnRegisterNow_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRegisterNow.Click
 		ScreenMode = ProductActivation.Mode.RegisterApplication
 		ScreenSetup()
 	End Sub
@@ -192,33 +192,33 @@ Partial Public Class ProductActivation
 		End Try
 
 	End Sub
-	Private Sub lnklblImportCertificate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+	Private Sub lnklblImportCertificate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnklblImportCertificate.Click
 		ScreenMode = ProductActivation.Mode.ImportCertificate
 		ScreenSetup()
 	End Sub
-	Private Sub lnklblExportCertificate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+	Private Sub lnklblExportCertificate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnklblExportCertificate.Click
 		ScreenMode = ProductActivation.Mode.ExportCertificate
 		ScreenSetup()
 	End Sub
-	Private Sub btnCopy_InstallationID3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+	Private Sub btnCopy_InstallationID3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCopy_InstallationID3.Click
 		' Passing True keeps the text on the clipboard after this application exits.
 		Clipboard.SetDataObject(txtInstallationID3.Text, True)
 	End Sub
-	Private Sub btnCopy_ExportCertificate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+	Private Sub btnCopy_ExportCertificate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCopy_ExportCertificate.Click
 		Clipboard.SetDataObject(txtExportCertificate.Text, True)
 	End Sub
-	Private Sub btnPaste_LicenseCertificate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+	Private Sub btnPaste_LicenseCertificate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnPaste_LicenseCertificate.Click
 		If Clipboard.GetDataObject.GetDataPresent(DataFormats.Text) Then
 			txtLicenseCertificate.Text = Clipboard.GetDataObject.GetData(DataFormats.Text).ToString
 		End If
 	End Sub
 
-	Private Sub btnPaste_EC_LicenseCode_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+	Private Sub btnPaste_EC_LicenseCode_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnPaste_EC_LicenseCode.Click
 		If Clipboard.GetDataObject.GetDataPresent(DataFormats.Text) Then
 			txtExportLN.Text = Clipboard.GetDataObject.GetData(DataFormats.Text).ToString
 		End If
 	End Sub
-	Private Sub btnImportCertificate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+	Private Sub btnImportCertificate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnImportCertificate.Click
 
 		Dim pLicenseCode As String = oProductActivation.RemoveDelimiters(txtLicenseCertificate.Text.Trim)
 		' Only 187 or 16 characters are accepted once delimiters are removed. Any other length is
@@ -246,7 +246,7 @@ Partial Public Class ProductActivation
 		End If
 	End Sub
 
-	Private Sub btnExportCertificate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+	Private Sub btnExportCertificate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnExportCertificate.Click
 		Dim pLicenseCode As String = oProductActivation.RemoveDelimiters(txtExportLN.Text)
 		' These are the same 15- and 18-digit numeric lengths that Display_LicenseCode groups.
 		If pLicenseCode = "" Or Not (pLicenseCode.Length = 15 Or pLicenseCode.Length = 18) Or Not IsNumeric(pLicenseCode) Then
@@ -265,7 +265,7 @@ Partial Public Class ProductActivation
 			End If
 		End If
 	End Sub
-	Private Sub lnklblWebActivate2_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs)
+	Private Sub lnklblWebActivate2_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnklblWebActivate2.LinkClicked
 		Try
 			' Any failure to start the page is reported as a missing internet connection.
 			System.Diagnostics.Process.Start(oProductActivation.ActivateURL)
@@ -275,7 +275,7 @@ Partial Public Class ProductActivation
 		End Try
 	End Sub
 
-	Private Sub lnklblWebDeactivate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+	Private Sub lnklblWebDeactivate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnklblWebDeactivate.Click
 		Try
 			System.Diagnostics.Process.Start(oProductActivation.DeactivateURL)
 		Catch
@@ -284,17 +284,17 @@ Partial Public Class ProductActivation
 		End Try
 	End Sub
 
-	Private Sub btnPaste_DeactivateLN_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+	Private Sub btnPaste_DeactivateLN_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnPaste_DeactivateLN.Click
 		If Clipboard.GetDataObject.GetDataPresent(DataFormats.Text) Then
 			txtDeactivateLN.Text = Clipboard.GetDataObject.GetData(DataFormats.Text).ToString
 		End If
 	End Sub
 
-	Private Sub btnCopy_IC_LicenseCode_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+	Private Sub btnCopy_IC_LicenseCode_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCopy_IC_LicenseCode.Click
 		Clipboard.SetDataObject(txtImportLN.Text, True)
 	End Sub
 
-	Private Sub lnklblImportCertificate2_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs)
+	Private Sub lnklblImportCertificate2_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnklblImportCertificate2.LinkClicked
 		' Unlike lnklblImportCertificate_Click, this entry point sets blnDeactivateImportLicense
 		' before it switches to the import screen.
 		blnDeactivateImportLicense = True

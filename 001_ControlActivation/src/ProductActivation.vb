@@ -104,6 +104,304 @@ Partial Public Class ProductActivation
 #End Region
 
     ''' <summary>
+    ''' The screens that led to the one shown, for Back; ShownMode is the screen on show, -1 before
+    ''' the first.
+    ''' </summary>
+    Private PreviousScreens As New Stack(Of Short)
+    Private ShownMode As Int16 = -1
+
+    Private Sub ProductActivation_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        ' The proxy saved by the Status dialog; a file without credentials still gives the proxy.
+        Dim pProxyPort As String = "", pPortNumber As Integer = 0, pProxyUsername As String = "", pProxyPassword As String = ""
+        oProductActivation.ReadProxyFile(pProxyPort, pPortNumber, pProxyUsername, pProxyPassword)
+        oProductActivation.ProxyPort = pProxyPort
+        oProductActivation.PortNumber = pPortNumber
+        oProductActivation.ProxyUsername = pProxyUsername
+        oProductActivation.ProxyPassword = pProxyPassword
+
+        blnCreateForm = True
+        Dim pLicenseState As Integer = 0
+        Try
+            oProductActivation.nGetHostName()
+            oProductActivation.nAuditLicense(pLicenseState)
+            workGetActivationMethod = oProductActivation.nGetActivationMethod()
+        Catch ex As ApplicationException
+            MessageBox.Show(ex.Message, My.Settings.CA_Information)
+        End Try
+        Select Case oProductActivation.LicenseStatus
+            Case "Evaluation-Ok"
+                ScreenMode = Mode.TrialApplication
+            Case "Activated"
+                ScreenMode = Mode.DeactivateApplication
+            Case Else
+                ScreenMode = Mode.ActivationRequired
+        End Select
+        ScreenSetup()
+    End Sub
+
+    ''' <summary>
+    ''' Shows the panel of ScreenMode in pnlActivationRequired's place, with grpBottom under it,
+    ''' and the parts and bottom buttons of that screen.
+    ''' </summary>
+    Private Sub ScreenSetup()
+        If IsDisposed Then Exit Sub
+        If ShownMode >= 0 AndAlso ShownMode <> ScreenMode Then PreviousScreens.Push(ShownMode)
+        ShownMode = ScreenMode
+
+        Dim pnlShown As Panel
+        Select Case ScreenMode
+            Case Mode.ActivateApplication, Mode.ManualActivation
+                pnlShown = pnlActivateApplication
+            Case Mode.SuccessfulActivation, Mode.UnsuccessfulActivation, Mode.RegisterApplication, Mode.CheckRegistration
+                pnlShown = pnlSuccessfulActivation
+            Case Mode.TryApplication
+                pnlShown = pnlTryApplication
+            Case Mode.TrialApplication
+                pnlShown = pnlTrialApplication
+            Case Mode.DeactivateApplication
+                pnlShown = pnlDeactivateApplication
+            Case Mode.ManualDeactivation
+                pnlShown = pnlManualDeactivation
+            Case Mode.ImportCertificate
+                pnlShown = pnlImportCertificate
+            Case Mode.ExportCertificate
+                pnlShown = pnlExportCertificate
+            Case Else
+                pnlShown = pnlActivationRequired
+        End Select
+        For Each pnl As Panel In New Panel() {pnlActivationRequired, pnlActivateApplication, pnlSuccessfulActivation, pnlTryApplication, _
+                pnlTrialApplication, pnlDeactivateApplication, pnlManualDeactivation, pnlImportCertificate, pnlExportCertificate}
+            pnl.Visible = pnl Is pnlShown
+        Next
+        pnlShown.Location = pnlActivationRequired.Location
+        grpBottom.Location = New Point(pnlActivationRequired.Left, pnlActivationRequired.Bottom)
+
+        btnContinue.Visible = False
+        btnStartTrial.Visible = False
+        btnBack.Visible = PreviousScreens.Count > 0
+        Select Case ScreenMode
+            Case Mode.ActivationRequired
+                ScreenTitle = My.Settings.Text_Title_ActivationRequired
+                btnContinue.Visible = True
+            Case Mode.ActivateApplication, Mode.ManualActivation
+                pnlInstallationID.Visible = ScreenMode = Mode.ManualActivation
+                rtbActivateNotes.Text = My.Settings.Text_PanelMain_ActivateApplication_Notes
+                lnklblManualActiviate.Visible = My.Settings.Flag_PanelMain_ActivateApplication_Show_Option1
+                lnklblWebActivate.Visible = My.Settings.Flag_PanelMain_ActivateApplication_Show_Option2
+                If ScreenMode = Mode.ManualActivation Then
+                    ScreenTitle = My.Settings.Text_Title_UnlockApplication
+                    lblEnterCode.Text = My.Settings.Text_PanelMain_ActivateApplication_EnterUnlockCode
+                    ShowInstallationID(txtInstallationID)
+                Else
+                    ScreenTitle = My.Settings.Text_Title_ActivateApplication
+                    lblEnterCode.Text = My.Settings.Text_PanelMain_ActivateApplication_EnterLicenseCode
+                End If
+            Case Mode.SuccessfulActivation, Mode.UnsuccessfulActivation, Mode.RegisterApplication, Mode.CheckRegistration
+                PicActSuccess.Visible = ScreenMode = Mode.SuccessfulActivation
+                PicActFailure.Visible = ScreenMode = Mode.UnsuccessfulActivation
+                lnklblRegisterOnline.Visible = ScreenMode = Mode.SuccessfulActivation
+                lnklblRegisterOnline.Text = My.Settings.Text_PanelMain_SuccessfulRegistration_RegisterOnline
+                grpAlreadyRegistered.Visible = ScreenMode = Mode.CheckRegistration
+                grpNotRegistered.Visible = ScreenMode = Mode.CheckRegistration
+                tblPanel1.Visible = ScreenMode = Mode.RegisterApplication
+                Select Case ScreenMode
+                    Case Mode.SuccessfulActivation
+                        ScreenTitle = My.Settings.Text_Title_SuccessfulActivation
+                    Case Mode.UnsuccessfulActivation
+                        ScreenTitle = My.Settings.Text_Title_UnSuccessfulActivation
+                    Case Else
+                        ScreenTitle = My.Settings.Text_Title_RegisterApplication
+                End Select
+                If ScreenMode = Mode.RegisterApplication Then
+                    btnContinue.Visible = True
+                    If blnCreateForm Then
+                        ' The service's failure: its message, and back to the screen before.
+                        Try
+                            Registration_Setup()
+                        Catch ex As ApplicationException
+                            MessageBox.Show(ex.Message, My.Settings.CA_Information)
+                            btnBack.PerformClick()
+                            Exit Sub
+                        End Try
+                    End If
+                End If
+            Case Mode.TryApplication
+                ScreenTitle = My.Settings.Text_Title_TryApplication
+                rtbTermsAndConditions.Text = My.Settings.Application_TermsAndConditions
+                btnStartTrial.Visible = True
+                btnStartTrial.Enabled = optAccept.Checked
+            Case Mode.TrialApplication
+                ' Days or uses left, in the texts of the trial or of the lease.
+                Dim pPeriodLength As Integer = oProductActivation.LicensePeriod
+                Dim pLeft, pTry As String
+                If oProductActivation.PeriodType = "Lease" Then
+                    TrialType = My.Settings.Text_LeaseLeft
+                Else
+                    TrialType = My.Settings.Text_TrialLeft
+                End If
+                If oProductActivation.PeriodType = "Uses" Then
+                    pLeft = If(pPeriodLength = 1, My.Settings.Text_TrialLeft3, My.Settings.Text_TrialLeft4)
+                    pTry = If(pPeriodLength = 1, My.Settings.Text_PanelMain_TrialActivate_Try3, My.Settings.Text_PanelMain_TrialActivate_Try4)
+                Else
+                    pLeft = If(pPeriodLength = 1, My.Settings.Text_TrialLeft1, My.Settings.Text_TrialLeft2)
+                    pTry = If(pPeriodLength = 1, My.Settings.Text_PanelMain_TrialActivate_Try1, My.Settings.Text_PanelMain_TrialActivate_Try2)
+                End If
+                ScreenTitle = My.Settings.Text_Title_TrialApplication.Replace("[TrialType]", TrialType)
+                grpTrailPeriod.Text = FillPeriod(pLeft, pPeriodLength)
+                optTrialTry.Text = FillPeriod(pTry, pPeriodLength)
+                uprgbar.Maximum = Math.Max(My.Settings.Trial_Period_Days, pPeriodLength)
+                uprgbar.Value = Math.Max(0, pPeriodLength)
+                btnContinue.Visible = True
+            Case Mode.DeactivateApplication
+                ScreenTitle = My.Settings.Text_Title_DeActivateApplication
+                rtbDeactivateNotes.Text = My.Settings.Text_PanelMain_DeActivateApplication_Notes
+                lnklblManualDeactivation.Text = My.Settings.Text_PanelMain_DeActivateApplication_ManualDeactivate
+                lnklblManualDeactivation.Visible = My.Settings.Flag_PanelMain_DeActivateApplication_Show_Option1
+                lnklblManualUnlock.Text = My.Settings.Text_PanelMain_ActivateApplication_ManualUnlock
+                lnklblManualUnlock.Visible = CBool(My.Settings.Flag_PanelMain_DeActivateApplication_Show_Option2)
+                btnContinue.Visible = True
+            Case Mode.ManualDeactivation
+                ScreenTitle = My.Settings.Text_Title_DeActivateApplication
+                rtbManualDeActivationNotes.Text = My.Settings.Text_PanelMain_ManualDeActivation_Notes
+                ShowInstallationID(txtInstallationID2)
+            Case Mode.ImportCertificate
+                ScreenTitle = My.Settings.Text_Title_ImportCertificate
+                rtbImportNotes.Text = My.Settings.Text_PanelMain_ImportCertificate_Notes
+                txtImportLN.Text = Display_LicenseCode(If(blnDeactivateImportLicense, txtDeactivateLN.Text, txtLicense.Text))
+                ShowInstallationID(txtInstallationID3)
+            Case Mode.ExportCertificate
+                ScreenTitle = My.Settings.Text_Title_ExportCertificate
+                rtbExportNotes.Text = My.Settings.Text_PanelMain_ExportCertificate_Notes
+        End Select
+        lblScreenTitle.Text = ScreenTitle
+    End Sub
+
+    Private Function FillPeriod(ByVal pText As String, ByVal pPeriodLength As Integer) As String
+        Return pText.Replace("[PeriodType]", TrialType).Replace("[Application]", My.Settings.Product_Name).Replace("[PeriodLength]", pPeriodLength.ToString)
+    End Function
+
+    Private Sub ShowInstallationID(ByVal txtShown As TextBox)
+        Dim pInstallationID As String = ""
+        oProductActivation.nDisplayInstallationID(pInstallationID)
+        txtShown.Text = oProductActivation.ReformatString(pInstallationID, 4, "-"c)
+    End Sub
+
+    ''' <summary>
+    ''' Activates the licence number in txtLicense online once the user is registered; the library's
+    ''' message is shown when it refuses.
+    ''' </summary>
+    Private Function ActivateAfterregistration() As Boolean
+        Try
+            Return oProductActivation.nInternetActivate(oProductActivation.RemoveDelimiters(txtLicense.Text)) = 0
+        Catch ex As ApplicationException
+            MessageBox.Show(ex.Message, My.Settings.CA_Information)
+            Return False
+        End Try
+    End Function
+
+    Private Sub btnActivate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnActivate.Click
+        Dim pResult As Integer
+        Try
+            If ScreenMode = Mode.ManualActivation Then
+                Dim pUnlockCode As String = oProductActivation.RemoveDelimiters(txtUnlockCode.Text)
+                If Not IsNumeric(pUnlockCode) Then
+                    MessageBox.Show(My.Settings.CA_UnlockCode_Only_Numbers, My.Settings.CA_Information)
+                    Exit Sub
+                End If
+                ' The unlock code is 16 digits, as a short activation certificate is.
+                If pUnlockCode.Length <> 16 Then
+                    MessageBox.Show(My.Settings.CA_UnlockCode_Not_Enough_Digits, My.Settings.CA_Information)
+                    Exit Sub
+                End If
+                pResult = oProductActivation.nInstallLicense(pUnlockCode)
+            Else
+                Dim pLicenseCode As String = oProductActivation.RemoveDelimiters(txtLicense.Text)
+                If Not IsNumeric(pLicenseCode) Then
+                    MessageBox.Show(My.Settings.CA_License_Only_Numbers, My.Settings.CA_Information)
+                    Exit Sub
+                End If
+                If pLicenseCode.Length <> 15 And pLicenseCode.Length <> 18 Then
+                    MessageBox.Show(My.Settings.CA_License_Not_Enough_Digits, My.Settings.CA_Information)
+                    Exit Sub
+                End If
+                If My.Settings.Application_Force_Registration = "During" Then
+                    ScreenMode = Mode.CheckRegistration
+                    ScreenSetup()
+                    Exit Sub
+                End If
+                pResult = oProductActivation.nInternetActivate(pLicenseCode)
+            End If
+        Catch ex As ApplicationException
+            MessageBox.Show(ex.Message, My.Settings.CA_Information)
+            pResult = -1
+        End Try
+        If pResult = 0 Then
+            ScreenMode = Mode.SuccessfulActivation
+        Else
+            ScreenMode = Mode.UnsuccessfulActivation
+        End If
+        ScreenSetup()
+    End Sub
+
+    Private Sub btnBack_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBack.Click
+        If PreviousScreens.Count = 0 Then Exit Sub
+        ScreenMode = PreviousScreens.Pop()
+        ShownMode = -1
+        ScreenSetup()
+    End Sub
+
+    Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click
+        CloseDown()
+    End Sub
+
+    Private Sub lnklblManualActiviate_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnklblManualActiviate.LinkClicked
+        ScreenMode = Mode.ManualActivation
+        ScreenSetup()
+    End Sub
+
+    ''' <summary>
+    ''' Opens the page as picVendorLogo_Click does; any failure is reported as no connection.
+    ''' </summary>
+    Private Sub OpenWebPage(ByVal pURL As String)
+        Try
+            System.Diagnostics.Process.Start(pURL)
+        Catch
+            MessageBox.Show(My.Settings.Text_Internet_Connection_Not_Present, My.Settings.CA_Information)
+        End Try
+    End Sub
+
+    Private Sub lnklblWebActivate_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnklblWebActivate.LinkClicked
+        OpenWebPage(oProductActivation.ActivateURL)
+    End Sub
+
+    Private Sub lnklblRegisterOnline_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnklblRegisterOnline.LinkClicked
+        If My.Settings.Application_Register_URL <> "" Then
+            OpenWebPage(My.Settings.Application_Register_URL)
+        Else
+            OpenWebPage(oProductActivation.RegisterURL)
+        End If
+    End Sub
+
+    Private Sub lnklblSupportWebText_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnklblSupportWebText.LinkClicked
+        OpenWebPage(My.Settings.Support_URL)
+    End Sub
+
+    Private Sub lnklblSupportEmailText_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnklblSupportEmailText.LinkClicked
+        Try
+            System.Diagnostics.Process.Start("mailto:" & My.Settings.Support_Email)
+        Catch
+            MessageBox.Show(My.Settings.Text_Email_Client_Not_Present, My.Settings.CA_Information)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Both logos are the licensing service's and open its site.
+    ''' </summary>
+    Private Sub picLicensingLogo_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles picPoweredByLogo.Click, picTrustedLogo.Click
+        OpenWebPage(oProductActivation.ActivateURL)
+    End Sub
+
+    ''' <summary>
     ''' InitializeComponent must run first; every control field above is Nothing until it does.
     ''' </summary>
     Public Sub New()
