@@ -18,6 +18,6 @@ runner=$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.conso
 status=0
 for tests in 001_ControlActivation/tests/bin/Debug/net48/ControlActivation.Tests.dll \
              002_PluralEyesVegas9/tests/bin/Debug/net48/PluralEyesVegas9.Tests.dll; do
-  mono "$runner" "$tests" -parallel none || status=1
+  mono "$runner" "$tests" -parallel none -noshadow || status=1
 done
 exit $status

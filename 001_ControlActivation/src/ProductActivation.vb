@@ -174,7 +174,7 @@ Partial Public Class ProductActivation
             pnl.Visible = pnl Is pnlShown
         Next
         pnlShown.Location = pnlActivationRequired.Location
-        grpBottom.Location = New Point(pnlActivationRequired.Left, pnlActivationRequired.Bottom)
+        grpBottom.Location = New Point(pnlShown.Left, pnlShown.Bottom)
 
         btnContinue.Visible = False
         btnStartTrial.Visible = False
