@@ -50,7 +50,7 @@ namespace PluralEyesVegas9
         [DllImport("hydra")]
         public static extern int CorrectDrift(string source, string target, double driftSeconds, byte[] lastError);
 
-        [DllImport("kernel32.dll", SetLastError = true)]
+        [DllImport("kernel32", SetLastError = true)]
         [return: MarshalAs(UnmanagedType.Bool)]
         public static extern bool IsWow64Process(IntPtr hProcess, [MarshalAs(UnmanagedType.Bool)] out bool wow64Process);
 

@@ -62,8 +62,15 @@ namespace VegasHost
             return vegas;
         }
 
+        /// <summary>The plug-in's own dependencies load from its folder.</summary>
         public static ICollection LoadCommands(Vegas vegas, string pluginPath)
         {
+            string folder = Path.GetDirectoryName(Path.GetFullPath(pluginPath));
+            AppDomain.CurrentDomain.AssemblyResolve += (sender, e) =>
+            {
+                string file = Path.Combine(folder, new AssemblyName(e.Name).Name + ".dll");
+                return File.Exists(file) ? Assembly.LoadFrom(file) : null;
+            };
             Assembly plugin = Assembly.LoadFrom(pluginPath);
             Type type = plugin.GetTypes().First(t => typeof(ICustomCommandModule).IsAssignableFrom(t) && !t.IsAbstract);
             ICustomCommandModule module = (ICustomCommandModule)Activator.CreateInstance(type);
