@@ -1,6 +1,8 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Windows.Forms;
+using Microsoft.Win32;
 using Sony.Vegas;
 using Xunit;
 
@@ -38,6 +40,54 @@ namespace PluralEyesVegas9.Tests
             string logs = Path.Combine(Host.Folder(vegas), "pluraleyes");
             Assert.Equal(new[] { "pluraleyes000.dat", "pluraleyes001.dat" }, Directory.GetFiles(logs).Select(Path.GetFileName).OrderBy(n => n));
             Assert.Contains("DaysLeft: start", File.ReadAllText(Path.Combine(logs, "pluraleyes001.dat")));
+        }
+
+        [Fact]
+        public void TrialDialogEnterLicenseStartsLicenseManagerFromLMDir()
+        {
+            Host.HydraTestSetDaysLeft(-2);
+            string opened = Host.Opened("PluralEyes License Manager.exe");
+            using (RegistryKey key = Registry.LocalMachine.CreateSubKey(@"Software\Singular Software\PluralEyes"))
+            {
+                object lmDir = key.GetValue("LMDir");
+                key.SetValue("LMDir", Path.GetDirectoryName(opened) + "/");
+                try
+                {
+                    Assert.Equal(new[] { "TrialManagerForm" }, Host.Run(Project(),
+                        f => f is TrialManagerForm && Host.Click(f, "licenseButton")));
+                }
+                finally
+                {
+                    if (lmDir == null) key.DeleteValue("LMDir"); else key.SetValue("LMDir", lmDir);
+                }
+            }
+            Assert.EndsWith("/PluralEyes License Manager.exe ", Host.Lines(opened, 1).Single());
+        }
+
+        [Fact]
+        public void InTrialMainDialogShowsVersionAndOptionsSavesEachOptionChecksUpdatesAndCancelUndoes()
+        {
+            Host.HydraTestSetDaysLeft(-1);
+            Vegas vegas = Project();
+            string version = null, summary = null, reset = null;
+            bool[] saved = null;
+            Assert.Equal(new[] { "TrialManagerForm", "MainForm", "SettingsForm", "SettingsForm" }, Host.Run(vegas,
+                f => f is TrialManagerForm && Host.Click(f, "continueButton"),
+                f => f is MainForm && (version = Host.Find(f, "versionLabel").Text) != null && Host.Click(f, "changeOptionsButton"),
+                f => f is SettingsForm && Host.Click(f, "defaultsButton") && Host.Toggle(f) && Host.Click(f, "okButton"),
+                f => f is MainForm && (summary = Host.Find(f, "optionsLabel").Text) != null && Host.Click(f, "changeOptionsButton"),
+                f => f is SettingsForm && (saved = f.Controls.OfType<CheckBox>().Select(b => b.Checked).ToArray()) != null
+                    && Host.Click(f, "defaultsButton") && Host.Click(f, "okButton"),
+                f => f is MainForm && (reset = Host.Find(f, "optionsLabel").Text) != null && Host.Log(vegas).Contains("for updates")
+                    && Host.Click(f, "cancelButton")));
+            Assert.Equal(AppInfo.Version(), version);
+            Assert.Contains("PluralEyes version: " + AppInfo.Version(), Host.Log(vegas));
+            Assert.Equal("Events are chronological\r\nLevel audio\r\nUse media markers\r\nTry really hard\r\nAllow subframe audio offsets\r\n", summary);
+            Assert.Equal(5, saved.Count(b => b));
+            Assert.Equal("Enable multiprocessing\r\n", reset);
+            Assert.Matches("Check(ing)? for updates (error|: finish)", Host.Log(vegas));
+            Assert.DoesNotContain("MainForm: finish", Host.Log(vegas));
+            Assert.Empty(vegas.Project.Markers);
         }
     }
 }

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Reflection;
@@ -62,15 +63,27 @@ namespace PluralEyesVegas9.Tests
             return Path.GetDirectoryName(vegas.Project.FilePath);
         }
 
-        /// <summary>The run's log, once it holds the text (waits up to 10 s), else null.</summary>
-        public static string Log(Vegas vegas, string text)
+        /// <summary>The text of the project's latest log.</summary>
+        public static string Log(Vegas vegas)
         {
-            for (int i = 0; i < 100; i++, Thread.Sleep(100))
-            {
-                string log = Directory.GetFiles(Path.Combine(Folder(vegas), "pluraleyes")).Select(File.ReadAllText).LastOrDefault(l => l.Contains(text));
-                if (log != null) return log;
-            }
-            return null;
+            return File.ReadAllText(Directory.GetFiles(Path.Combine(Folder(vegas), "pluraleyes")).Max());
+        }
+
+        /// <summary>The file where a program of this name, made in a new folder, records that it started.</summary>
+        public static string Opened(string program)
+        {
+            string folder = Path.Combine(Path.GetTempPath(), "pe9-" + Guid.NewGuid().ToString("N")), opened = Path.Combine(folder, "opened");
+            Directory.CreateDirectory(folder);
+            File.WriteAllText(Path.Combine(folder, program), "#!/bin/sh\necho \"$0 $*\" >> '" + opened + "'\n");
+            Process.Start("chmod", "+x '" + Path.Combine(folder, program) + "'").WaitForExit();
+            return opened;
+        }
+
+        /// <summary>The lines recorded in the file, once there are this many (waits up to 10 s).</summary>
+        public static string[] Lines(string file, int count)
+        {
+            for (int i = 0; i < 100 && (!File.Exists(file) || File.ReadAllLines(file).Length < count); i++) Thread.Sleep(100);
+            return File.Exists(file) ? File.ReadAllLines(file) : new string[0];
         }
 
         /// <summary>
@@ -111,15 +124,29 @@ namespace PluralEyesVegas9.Tests
             return seen;
         }
 
+        public static bool IsMessageBox(Form f)
+        {
+            return f.GetType().Name == "MessageBoxForm";
+        }
+
         public static Control Find(Form f, string name)
         {
             return f.Controls.Find(name, true).Single();
         }
 
+        /// <summary>Clicks the control of this name, or the button of this text.</summary>
         public static bool Click(Form f, string name)
         {
-            Button button = f.Controls.Find(name, true).FirstOrDefault() as Button ?? f.Controls.OfType<Button>().First(b => b.Text == name);
-            f.BeginInvoke((Action)button.PerformClick);
+            Control control = f.Controls.Find(name, true).FirstOrDefault() ?? f.Controls.OfType<Button>().First(b => b.Text == name);
+            MethodInfo onClick = typeof(Control).GetMethod("OnClick", BindingFlags.NonPublic | BindingFlags.Instance);
+            f.BeginInvoke((Action)(() => onClick.Invoke(control, new object[] { EventArgs.Empty })));
+            return true;
+        }
+
+        /// <summary>Turns over every check box that shows.</summary>
+        public static bool Toggle(Form f)
+        {
+            f.BeginInvoke((Action)(() => f.Controls.OfType<CheckBox>().Where(b => b.Visible).ToList().ForEach(b => b.Checked = !b.Checked)));
             return true;
         }
 
