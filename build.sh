@@ -8,6 +8,7 @@ export MONO_IOMAP=all
 # the native stand-ins
 gcc -shared -fPIC -O2 -o stubs/filechck/libfilechck.so stubs/filechck/filechck.c
 gcc -shared -fPIC -O2 -o stubs/hydra/libhydra.so stubs/hydra/*.c -lm
+gcc -shared -fPIC -O2 -o stubs/kernel32/libkernel32.so stubs/kernel32/kernel32.c
 
 # every part, its stand-ins and its tests
 for project in 001_ControlActivation/tests 002_PluralEyesVegas9/tests 003_PluralEyesEdius/src; do
