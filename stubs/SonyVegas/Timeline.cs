@@ -43,7 +43,7 @@ namespace Sony.Vegas
     public class VideoProperties
     {
         public VideoProperties() { FrameRate = 29.97; }
-        public double FrameRate { get; set; }
+        public double FrameRate { get; private set; }
     }
 
     public class Tracks : Collection<Track> { }

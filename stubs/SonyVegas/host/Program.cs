@@ -26,6 +26,7 @@ namespace VegasHost
             Vegas vegas = OpenProject(args.Skip(1));
             foreach (CustomCommand command in LoadCommands(vegas, args[0]))
             {
+                Console.WriteLine("{0} > {1}", command.Category, command.Name);
                 command.Invoke();
             }
             foreach (Track track in vegas.Project.Tracks)
