@@ -25,7 +25,7 @@ Public Module Screens
     ''' <summary>
     ''' Runs the action and answers each message box that opens meanwhile; returns their texts.
     ''' </summary>
-    Public Function Dialogs(action As Action, Optional answer As DialogResult = DialogResult.Yes) As List(Of String)
+    Public Function Dialogs(action As Action, Optional answer As DialogResult = DialogResult.Yes, Optional onDialog As Action(Of Form) = Nothing) As List(Of String)
         Dim texts As New List(Of String)
         Dim timer As New Timer With {.Interval = 50}
         AddHandler timer.Tick, Sub()
@@ -33,6 +33,8 @@ Public Module Screens
                                        If box.GetType().Name = "MessageBoxForm" Then
                                            texts.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
                                            box.DialogResult = answer
+                                       ElseIf box.Modal AndAlso onDialog IsNot Nothing Then
+                                           onDialog(box)
                                        End If
                                    Next
                                End Sub
@@ -45,6 +47,15 @@ Public Module Screens
         End Try
         Return texts
     End Function
+
+    ''' <summary>Raises a control's event as the user's click does, e.g. "OnLinkClicked".</summary>
+    Public Sub Raise(control As Control, onEvent As String, e As EventArgs)
+        control.GetType().GetMethod(onEvent, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(control, {e})
+    End Sub
+
+    Public Sub ClickLink(link As LinkLabel)
+        Raise(link, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(link.Links(0)))
+    End Sub
 
     ''' <summary>The panel on show: the one in pnlActivationRequired's place.</summary>
     Public Function Shown(form As ProductActivation) As Panel
