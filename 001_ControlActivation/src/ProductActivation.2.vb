@@ -392,9 +392,9 @@ Partial Public Class ProductActivation
         Timer1.Enabled = True     ' Start the time (progress bar)
         'Provide error provider to user if manditory fields are blank
         'First clear all error providers
-        For Each ctl In tblPanel1.Controls
-            ErrorProvider1.SetError(ctl, "")
-        Next
+        ' (Clear, as SetError on each control would add the provider's icon window into
+        ' tblPanel1.Controls under Mono, which the loop then reaches without end.)
+        ErrorProvider1.Clear()
         pRegErrFlag = False
         Dim KeepDataTryEncrypt As String
         For Each ctx_control In tblPanel1.Controls
