@@ -119,4 +119,20 @@ Public Class RegistrationTests
         Assert.Equal(Settings.Text_Title_UnSuccessfulActivation, form.lblScreenTitle.Text)
         form.Dispose()
     End Sub
+    <Fact>
+    Public Sub AStoppedServiceShowsTheUnknownErrorMessage()
+        Dim form = CheckRegistration()
+        Dim url = CStr(CallByName(oCA, "Url", CallType.Get))
+        CallByName(oCA, "Url", CallType.Let, "http://localhost:1/ECOSYSTEM/ControlActivation.asmx")
+        Try
+            Assert.Equal({Settings.CA_CPROT_ERROR_RETURN_CODE_30}, Dialogs(Sub() form.btnRegisterNow.PerformClick()))
+            Assert.True(form.grpNotRegistered.Visible)
+            form.txtRegisteredUsername.Text = "ann"
+            form.txtRegisteredPassword.Text = "secret"
+            Assert.Equal({Settings.CA_CPROT_ERROR_RETURN_CODE_30}, Dialogs(Sub() form.btnAlreadyRegistered.PerformClick()))
+        Finally
+            CallByName(oCA, "Url", CallType.Let, url)
+            form.Dispose()
+        End Try
+    End Sub
 End Class
