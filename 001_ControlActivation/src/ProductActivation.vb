@@ -220,7 +220,7 @@ Partial Public Class ProductActivation
                             Registration_Setup()
                         Catch ex As ApplicationException
                             MessageBox.Show(ex.Message, My.Settings.CA_Information)
-                            btnBack.PerformClick()
+                            btnBack_Click(btnBack, EventArgs.Empty)
                             Exit Sub
                         End Try
                     End If
