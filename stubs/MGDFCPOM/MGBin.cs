@@ -30,7 +30,7 @@ namespace MGDFCPOM
     public class MGBin
     {
         private readonly MGXmeml m_Xmeml;
-        private readonly XmlElement m_Element;
+        protected readonly XmlElement m_Element;
 
         internal MGBin(MGXmeml xmeml, XmlElement element)
         {

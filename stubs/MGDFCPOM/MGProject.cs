@@ -27,30 +27,14 @@ namespace MGDFCPOM
         }
     }
 
-    public class MGProject
+    /// <summary>A project holds sequences and bins in its children as a bin does, and has a name.</summary>
+    public class MGProject : MGBin
     {
-        private readonly MGXmeml m_Xmeml;
-        private readonly XmlElement m_Element;
-
-        internal MGProject(MGXmeml xmeml, XmlElement element)
-        {
-            m_Xmeml = xmeml;
-            m_Element = element;
-        }
+        internal MGProject(MGXmeml xmeml, XmlElement element) : base(xmeml, element) { }
 
         public string Name()
         {
             return MGXmeml.Text(m_Element, "name") ?? "";
-        }
-
-        public MGSequences Sequences()
-        {
-            return new MGSequences(m_Xmeml, MGXmeml.Children(m_Element, "sequence", true));
-        }
-
-        public MGBins Bins()
-        {
-            return new MGBins(m_Xmeml, MGXmeml.Children(m_Element, "bin", true));
         }
     }
 }
