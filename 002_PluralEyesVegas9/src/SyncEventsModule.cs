@@ -337,7 +337,7 @@ namespace PluralEyesVegas9
             driftPath.Append(Path.GetDirectoryName(audioPath));
             driftPath.Append("\\");
             driftPath.Append(Path.GetFileNameWithoutExtension(audioPath));
-            driftPath.Append("_undrifted.");
+            driftPath.Append("_undrifted");
             driftPath.Append(Path.GetExtension(audioPath));
             return driftPath.ToString();   
         }
@@ -347,7 +347,7 @@ namespace PluralEyesVegas9
             StringBuilder sb_path = new StringBuilder();
 
             sb_path.Append(Path.GetFileNameWithoutExtension(renderpath));
-            sb_path.Append("_sb.");
+            sb_path.Append("_sb");
             sb_path.Append(Path.GetExtension(renderpath));
 
             return sb_path.ToString();
@@ -1210,10 +1210,6 @@ namespace PluralEyesVegas9
                             } // foreach P.member
                             LogStringB(LogTimestamp() + "Post hydra: finish\n");
                         }
-
-                        // We're done with the logging library, shut it down
-                        // (we'll start back up in the other project when we want to sync again).
-                        NativeMethods.CloseLogging();
                     }
                 }
                 catch (CancelException ce)
@@ -1225,6 +1221,12 @@ namespace PluralEyesVegas9
                 {
                     MyExceptionHandler(ex);
                     undo.Cancel = true;
+                }
+                finally
+                {
+                    // We're done with the logging library, shut it down on every path
+                    // (we'll start back up in the other project when we want to sync again).
+                    NativeMethods.CloseLogging();
                 }
             }
         }

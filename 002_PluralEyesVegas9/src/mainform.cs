@@ -39,8 +39,10 @@ namespace PluralEyesVegas9
 
         private void changeOptionsButton_Click(object sender, EventArgs e)
         {
-            SettingsForm settingsForm = new SettingsForm();
-            settingsForm.ShowDialog();
+            using (SettingsForm settingsForm = new SettingsForm())
+            {
+                settingsForm.ShowDialog();
+            }
             UpdateOptionsString();
         }
 
@@ -51,7 +53,7 @@ namespace PluralEyesVegas9
 
             // This code checks PluralEyes appcast for new version.
             WebClient webClient = new WebClient();
-            Uri uri = new Uri("http://www.av-tools-vendor.example/pluraleyes/vegas/VegasAppcast.xml");
+            Uri uri = new Uri("https://www.av-tools-vendor.example/pluraleyes/vegas/VegasAppcast.xml");
 
             // Specify that the OnAppCastInfoDownloaded method gets called
             // when the download completes.
@@ -99,10 +101,16 @@ namespace PluralEyesVegas9
                     // get release notes url
                     XmlElement source2 = (XmlElement)doc.SelectSingleNode(".//releaseNotesLink");
                     string rnURL = source2.InnerText;
+                    if (new Uri(rnURL).Scheme != Uri.UriSchemeHttps)
+                    {
+                        throw new UriFormatException("Release notes link is not https: " + rnURL);
+                    }
 
                     // show release notes form. It will do by opening the url in a web browser control.
-                    ReleaseNotesForm rnf = new ReleaseNotesForm(rnURL);
-                    rnf.ShowDialog();
+                    using (ReleaseNotesForm rnf = new ReleaseNotesForm(rnURL))
+                    {
+                        rnf.ShowDialog();
+                    }
                     this.logger.LogStringB("AppCast release notes dialog shown\n");
                 }
 

@@ -214,8 +214,10 @@ namespace PluralEyesVegas9
             if (e.Error != null)
             {
                 UTF8Encoding encoding = new System.Text.UTF8Encoding();
-                Buffer.BlockCopy(encoding.GetBytes(e.Error.Message), 0, _lastErrorMessage, 0, e.Error.Message.Length);
-                _lastErrorMessage[e.Error.Message.Length] = 0;
+                byte[] messageBytes = encoding.GetBytes(e.Error.Message);
+                int length = Math.Min(messageBytes.Length, _lastErrorMessage.Length - 1);
+                Buffer.BlockCopy(messageBytes, 0, _lastErrorMessage, 0, length);
+                _lastErrorMessage[length] = 0;
                 DialogResult = DialogResult.Abort;
             }
             else
@@ -260,8 +262,10 @@ namespace PluralEyesVegas9
                     if (this._error)
                     {
                         System.Text.UTF8Encoding enc = new UTF8Encoding();
-                        Array.Copy(enc.GetBytes(theMessage), this._lastErrorMessage, theMessage.Length);
-                        _lastErrorMessage[theMessage.Length] = 0;
+                        byte[] messageBytes = enc.GetBytes(theMessage);
+                        int length = Math.Min(messageBytes.Length, this._lastErrorMessage.Length - 1);
+                        Array.Copy(messageBytes, this._lastErrorMessage, length);
+                        _lastErrorMessage[length] = 0;
                         DialogResult = DialogResult.Abort;
                     }
                     else

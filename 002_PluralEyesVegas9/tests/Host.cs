@@ -22,6 +22,10 @@ namespace PluralEyesVegas9.Tests
         [DllImport("hydra")]
         public static extern void HydraTestSetDaysLeft(int answer);
 
+        /// <summary>Appends to the log that the engine's library holds open, if any.</summary>
+        [DllImport("hydra")]
+        public static extern void LogString(string message);
+
         /// <summary>The example host's saved project on WAVs of these samples, in a new folder.</summary>
         public static Vegas Project(params float[][] clips)
         {
