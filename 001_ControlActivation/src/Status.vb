@@ -147,11 +147,11 @@ Public Class Status
                 MessageBox.Show(My.Settings.CA_Proxy_Port_Invalid, My.Settings.CA_Information)
                 Exit Sub
             Else
-                ' Or evaluates both sides. A port passes if it is numeric, at least 0, and no
-                ' longer than 6 characters after trimming. For example, "8080" passes and "-1"
-                ' fails. A value of 0 also passes, but the next Load treats PortNumber 0 as no
-                ' proxy.
-                If CInt(portNumberString) < 0 Or portNumberString.Length > 6 Then
+                ' A port passes if it is no longer than 6 characters after trimming and a whole
+                ' number from 0 to 65535. For example, "8080" passes and "-1", "80.5" and
+                ' "70000" fail. A value of 0 also passes, but the next Load treats PortNumber 0
+                ' as no proxy.
+                If portNumberString.Length > 6 OrElse Not Integer.TryParse(portNumberString, portNumber) OrElse portNumber < 0 OrElse portNumber > 65535 Then
                     MessageBox.Show(My.Settings.CA_Proxy_Port_Invalid, My.Settings.CA_Information)
                     Exit Sub
                 End If

@@ -243,6 +243,8 @@ Public Class JobTests
         status.txtProxyPort.Text = "proxy.local"
         status.txtPortNumber.Text = "80a"
         Assert.Equal({Settings.CA_Proxy_Port_Invalid}, Dialogs(Sub() status.btnClose.PerformClick()))
+        status.txtPortNumber.Text = "9999999999"
+        Assert.Equal({Settings.CA_Proxy_Port_Invalid}, Dialogs(Sub() status.btnClose.PerformClick()))
         Assert.False(status.IsDisposed)
         status.Dispose()
     End Sub
