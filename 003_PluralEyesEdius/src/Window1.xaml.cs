@@ -280,7 +280,7 @@ namespace PluralEyesEdius
                     
                     // Tries to keep the previous selection after a reload. On a first load,
                     // cbSequence was cleared in loadFcpXmlFile, so oldSelectedIndex is -1.
-                    cbSequence.SelectedIndex = Math.Min(oldSelectedIndex, cbSequence.Items.Count);
+                    cbSequence.SelectedIndex = Math.Min(oldSelectedIndex, cbSequence.Items.Count - 1);
                     if (1 < cbSequence.Items.Count)
                     {
                         cbSequence.Focus();
@@ -415,7 +415,7 @@ namespace PluralEyesEdius
         /// <summary>
         /// Once the demo has expired, Browse, Sync and Cancel stay disabled for the rest of the
         /// session. Otherwise Cancel is enabled only during a sync, and Sync also needs a loaded
-        /// file.
+        /// file with a sequence.
         /// </summary>
         private void ButtonsState()
         {
@@ -432,7 +432,7 @@ namespace PluralEyesEdius
                 btnCancel.IsEnabled = m_bSyncInProgress;
                 btnBrowseFile.IsEnabled = !m_bSyncInProgress;
                 btnSync.IsEnabled = !m_bSyncInProgress;
-                if (null == m_Xmeml)
+                if (null == m_Xmeml || 0 == m_lSequences.Count)
                 {
                     btnSync.IsEnabled = false;
                 }
@@ -449,10 +449,10 @@ namespace PluralEyesEdius
             string str = null;
             if (IntPtr.Zero != szMsg)
             {
-                // The ANSI read is used only to measure the null-terminated text; that many raw
-                // bytes are then copied and decoded as UTF-8.
-                String szMessage = Marshal.PtrToStringAnsi(szMsg);
-                int a = szMessage.Length;
+                // The null-terminated text is measured in bytes; that many raw bytes are then
+                // copied and decoded as UTF-8.
+                int a = 0;
+                while (0 != Marshal.ReadByte(szMsg, a)) a++;
                 if (a != 0)
                 {
                     byte[] data = new byte[a];
@@ -561,14 +561,16 @@ namespace PluralEyesEdius
                                 if (!m_bCanceled)
                                     this.labelStage.Content = "Leveling Audio...";
                                 break;
-                            // Stage 3 already marks the run as synced and re-enables the buttons,
-                            // before the FINISHED phase arrives.
+                            // Stage 3 already marks the run as synced and ends Cancel, before the
+                            // FINISHED phase arrives; Browse and Sync stay disabled until then.
                             case 3:
                                 if (!m_bCanceled)
                                     this.labelStage.Content = "Processing...";
                                 m_bSyncInProgress = false;
                                 m_bSynced = true;
                                 ButtonsState();
+                                btnBrowseFile.IsEnabled = false;
+                                btnSync.IsEnabled = false;
                                 break;
                         }
                         break;
@@ -708,7 +710,7 @@ namespace PluralEyesEdius
             try
             {
                 System.Net.WebClient client = new System.Net.WebClient();
-                System.Uri url = new Uri("http://www.vendor.example/pluraleyes/edius/EdiusAppcast.xml");
+                System.Uri url = new Uri("https://www.vendor.example/pluraleyes/edius/EdiusAppcast.xml");
 
 
 
@@ -766,6 +768,10 @@ namespace PluralEyesEdius
                 {
                     System.Xml.XmlElement pReleaseNotes = (System.Xml.XmlElement)doc.SelectSingleNode(".//releaseNotesLink");
                     string url = pReleaseNotes.InnerText;
+                    if (new Uri(url).Scheme != Uri.UriSchemeHttps)
+                    {
+                        throw new UriFormatException("Release notes link is not https: " + url);
+                    }
                     ReleaseNotesForm Form3 = new ReleaseNotesForm(url);
                     Form3.Show();
                 }
