@@ -414,8 +414,8 @@ namespace PluralEyesEdius
 
         /// <summary>
         /// Once the demo has expired, Browse, Sync and Cancel stay disabled for the rest of the
-        /// session. Otherwise Cancel is enabled only during a sync, and Sync also needs a loaded
-        /// file with a sequence.
+        /// session. Otherwise Cancel is enabled only during a sync, the sequence can be chosen only
+        /// outside one, and Sync also needs a loaded file with a sequence.
         /// </summary>
         private void ButtonsState()
         {
@@ -432,6 +432,7 @@ namespace PluralEyesEdius
                 btnCancel.IsEnabled = m_bSyncInProgress;
                 btnBrowseFile.IsEnabled = !m_bSyncInProgress;
                 btnSync.IsEnabled = !m_bSyncInProgress;
+                cbSequence.IsEnabled = !m_bSyncInProgress;
                 if (null == m_Xmeml || 0 == m_lSequences.Count)
                 {
                     btnSync.IsEnabled = false;
@@ -562,7 +563,8 @@ namespace PluralEyesEdius
                                     this.labelStage.Content = "Leveling Audio...";
                                 break;
                             // Stage 3 already marks the run as synced and ends Cancel, before the
-                            // FINISHED phase arrives; Browse and Sync stay disabled until then.
+                            // FINISHED phase arrives; Browse, Sync and the sequence choice stay
+                            // disabled until then.
                             case 3:
                                 if (!m_bCanceled)
                                     this.labelStage.Content = "Processing...";
@@ -571,6 +573,7 @@ namespace PluralEyesEdius
                                 ButtonsState();
                                 btnBrowseFile.IsEnabled = false;
                                 btnSync.IsEnabled = false;
+                                cbSequence.IsEnabled = false;
                                 break;
                         }
                         break;
