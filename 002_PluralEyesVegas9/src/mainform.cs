@@ -101,10 +101,6 @@ namespace PluralEyesVegas9
                     // get release notes url
                     XmlElement source2 = (XmlElement)doc.SelectSingleNode(".//releaseNotesLink");
                     string rnURL = source2.InnerText;
-                    if (new Uri(rnURL).Scheme != Uri.UriSchemeHttps)
-                    {
-                        throw new UriFormatException("Release notes link is not https: " + rnURL);
-                    }
 
                     // show release notes form. It will do by opening the url in a web browser control.
                     using (ReleaseNotesForm rnf = new ReleaseNotesForm(rnURL))

@@ -16,6 +16,11 @@ namespace PluralEyesVegas9
 
         public ReleaseNotesForm(string url)
         {
+            // Release notes open only from an https link; the update checks log the refusal.
+            if (new Uri(url).Scheme != Uri.UriSchemeHttps)
+            {
+                throw new UriFormatException("Release notes link is not https: " + url);
+            }
             this.InitializeComponent();
             this._url = url;
             this.AcceptButton = this.okButton;

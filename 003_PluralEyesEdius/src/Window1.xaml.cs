@@ -771,10 +771,6 @@ namespace PluralEyesEdius
                 {
                     System.Xml.XmlElement pReleaseNotes = (System.Xml.XmlElement)doc.SelectSingleNode(".//releaseNotesLink");
                     string url = pReleaseNotes.InnerText;
-                    if (new Uri(url).Scheme != Uri.UriSchemeHttps)
-                    {
-                        throw new UriFormatException("Release notes link is not https: " + url);
-                    }
                     ReleaseNotesForm Form3 = new ReleaseNotesForm(url);
                     Form3.Show();
                 }
