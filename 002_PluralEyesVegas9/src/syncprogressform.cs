@@ -213,11 +213,7 @@ namespace PluralEyesVegas9
             // First, handle the case where an exception was thrown.
             if (e.Error != null)
             {
-                UTF8Encoding encoding = new System.Text.UTF8Encoding();
-                byte[] messageBytes = encoding.GetBytes(e.Error.Message);
-                int length = Math.Min(messageBytes.Length, _lastErrorMessage.Length - 1);
-                Buffer.BlockCopy(messageBytes, 0, _lastErrorMessage, 0, length);
-                _lastErrorMessage[length] = 0;
+                SetLastErrorMessage(e.Error.Message);
                 DialogResult = DialogResult.Abort;
             }
             else
@@ -261,11 +257,7 @@ namespace PluralEyesVegas9
                     }
                     if (this._error)
                     {
-                        System.Text.UTF8Encoding enc = new UTF8Encoding();
-                        byte[] messageBytes = enc.GetBytes(theMessage);
-                        int length = Math.Min(messageBytes.Length, this._lastErrorMessage.Length - 1);
-                        Array.Copy(messageBytes, this._lastErrorMessage, length);
-                        _lastErrorMessage[length] = 0;
+                        SetLastErrorMessage(theMessage);
                         DialogResult = DialogResult.Abort;
                     }
                     else
@@ -274,6 +266,17 @@ namespace PluralEyesVegas9
                     }
                 }
             }
+        }
+
+        /// <summary>
+        /// Puts the message into the error buffer as UTF-8 with its terminating NUL, cut to fit.
+        /// </summary>
+        private void SetLastErrorMessage(string message)
+        {
+            byte[] messageBytes = Encoding.UTF8.GetBytes(message);
+            int length = Math.Min(messageBytes.Length, _lastErrorMessage.Length - 1);
+            Buffer.BlockCopy(messageBytes, 0, _lastErrorMessage, 0, length);
+            _lastErrorMessage[length] = 0;
         }
 
         //This delegate enables asynchronous calls for setting

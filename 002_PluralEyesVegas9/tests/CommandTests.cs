@@ -40,8 +40,9 @@ namespace PluralEyesVegas9.Tests
             string logs = Path.Combine(Host.Folder(vegas), "pluraleyes");
             Assert.Equal(new[] { "pluraleyes000.dat", "pluraleyes001.dat" }, Directory.GetFiles(logs).Select(Path.GetFileName).OrderBy(n => n));
             Host.LogString("after the command\n");
-            Assert.Contains("DaysLeft: start", File.ReadAllText(Path.Combine(logs, "pluraleyes001.dat")));
-            Assert.DoesNotContain("after the command", File.ReadAllText(Path.Combine(logs, "pluraleyes001.dat")));
+            string log = File.ReadAllText(Path.Combine(logs, "pluraleyes001.dat"));
+            Assert.Contains("DaysLeft: start", log);
+            Assert.DoesNotContain("after the command", log);
         }
 
         [Fact]
