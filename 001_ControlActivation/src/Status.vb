@@ -182,7 +182,7 @@ Public Class Status
 
             'Extract the values from the form controls
             proxyServerNameOrAddress = proxyPort
-            proxyPortNumber = CInt(portNumberString)
+            proxyPortNumber = portNumber
             authenticationUserName = proxyUsername
             authenticationPassword = proxyPassword
             'Save the proxy information to file
