@@ -258,8 +258,7 @@ namespace PluralEyesEdius
             try
             {
                 labelStage.Content = "Opening...";
-                string str = sInFileName;
-                m_Xmeml = MGDFCPOM.MGXmeml.Read(str);
+                m_Xmeml = MGDFCPOM.MGXmeml.Read(sInFileName);
                 EnvironmentLog();
                 MGDFCPOM.MGProjects Projects = m_Xmeml.Projects();
                 // Only the first project in the file is offered; any others are ignored.
@@ -458,8 +457,7 @@ namespace PluralEyesEdius
                 {
                     byte[] data = new byte[a];
                     Marshal.Copy(szMsg, data, 0, a);
-                    String name = System.Text.Encoding.UTF8.GetString(data);
-                    str = name;
+                    str = System.Text.Encoding.UTF8.GetString(data);
                 }
             }
             // A negative p leaves n at -1, which ProgressUpdate takes as "keep the bar where it
@@ -495,7 +493,7 @@ namespace PluralEyesEdius
             // The high mask selects the phase; the 0x000fffff mask below selects the stage or
             // error code within it.
             int error = (nProgressStatus & 0x0fff0000);
-            switch ((int)error)
+            switch (error)
             {
                 case ((int)Constant.PPMSG_PHASE.PPMSG_PHASE_ERROR):
                     {
