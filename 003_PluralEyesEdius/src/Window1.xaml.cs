@@ -444,42 +444,42 @@ namespace PluralEyesEdius
         /// the UI thread with BeginInvoke, never touching controls itself, and returns 0 without
         /// waiting.
         /// </summary>
-        private int ShowProgressAsync(float p, int q, IntPtr szMsg)
+        private int ShowProgressAsync(float fProgress, int nStatus, IntPtr szMsg)
         {
-            string str = null;
+            string sMessage = null;
             if (IntPtr.Zero != szMsg)
             {
                 // The null-terminated text is measured in bytes; that many raw bytes are then
                 // copied and decoded as UTF-8.
-                int a = 0;
-                while (0 != Marshal.ReadByte(szMsg, a)) a++;
-                if (a != 0)
+                int nLength = 0;
+                while (0 != Marshal.ReadByte(szMsg, nLength)) nLength++;
+                if (nLength != 0)
                 {
-                    byte[] data = new byte[a];
-                    Marshal.Copy(szMsg, data, 0, a);
-                    str = System.Text.Encoding.UTF8.GetString(data);
+                    byte[] data = new byte[nLength];
+                    Marshal.Copy(szMsg, data, 0, nLength);
+                    sMessage = System.Text.Encoding.UTF8.GetString(data);
                 }
             }
-            // A negative p leaves n at -1, which ProgressUpdate takes as "keep the bar where it
-            // is".
-            int n = -1;
-            if (0 <= p)
+            // A negative fProgress leaves nPercent at -1, which ProgressUpdate takes as "keep the bar
+            // where it is".
+            int nPercent = -1;
+            if (0 <= fProgress)
             {
-                // p is a fraction, rounded to a whole percent and clamped to 0..100; for example,
-                // 0.456 gives floor(45.6 + 0.5) = 46.
-                n = (int)(Math.Floor((p * 100.0) + 0.5));
-                if (100 < n)
+                // fProgress is a fraction, rounded to a whole percent and clamped to 0..100; for
+                // example, 0.456 gives floor(45.6 + 0.5) = 46.
+                nPercent = (int)(Math.Floor((fProgress * 100.0) + 0.5));
+                if (100 < nPercent)
                 {
-                    n = 100;
+                    nPercent = 100;
                 }
-                if (n < 0)
+                if (nPercent < 0)
                 {
-                    n = 0;
+                    nPercent = 0;
                 }
             }
 
             this.Dispatcher.BeginInvoke(
-                                         new DelegateProgressUpdate(ProgressUpdate), n, q, str);
+                                         new DelegateProgressUpdate(ProgressUpdate), nPercent, nStatus, sMessage);
             return 0;
         }
 
@@ -492,8 +492,8 @@ namespace PluralEyesEdius
             DisplayMessage(sMessage);
             // The high mask selects the phase; the 0x000fffff mask below selects the stage or
             // error code within it.
-            int error = (nProgressStatus & 0x0fff0000);
-            switch (error)
+            int nPhase = (nProgressStatus & 0x0fff0000);
+            switch (nPhase)
             {
                 case ((int)Constant.PPMSG_PHASE.PPMSG_PHASE_ERROR):
                     {
