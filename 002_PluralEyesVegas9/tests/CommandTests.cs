@@ -8,7 +8,7 @@ using Xunit;
 
 namespace PluralEyesVegas9.Tests
 {
-    /// <summary>Issue 5: the Tools command from its start to the main dialog.</summary>
+    /// <summary>The Tools command from its start to the main dialog.</summary>
     public class CommandTests
     {
         static Vegas Project()

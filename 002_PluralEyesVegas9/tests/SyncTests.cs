@@ -9,7 +9,7 @@ using Xunit;
 
 namespace PluralEyesVegas9.Tests
 {
-    /// <summary>Issue 6: Sync, behind the trial check, on three cuts of one recording and two unrelated clips.</summary>
+    /// <summary>Sync, behind the trial check, on three cuts of one recording and two unrelated clips.</summary>
     public class SyncTests
     {
         static readonly double[] CutAt = { 1.0, 3.5, 6.25 };
