@@ -737,16 +737,13 @@ namespace PluralEyesVegas9
                     }
 
                     LogStringB(LogTimestamp() + "Post hydra: start\n");
-                    DialogResult syncResult;
-
-                    syncResult = syncDialogResult;
                     {
-                        if (DialogResult.Cancel == syncResult)
+                        if (DialogResult.Cancel == syncDialogResult)
                         {
                             undo.Cancel = true;
                             return;
                         }
-                        else if (DialogResult.Abort == syncResult)
+                        else if (DialogResult.Abort == syncDialogResult)
                         {
                             MessageBox.Show(Encoding.UTF8.GetString(_lastErrorMessage), "Error", MessageBoxButtons.OK, MessageBoxIcon.Error);
                             undo.Cancel = true;
@@ -913,7 +910,6 @@ namespace PluralEyesVegas9
                                                 if (el.Locked)
                                                 {
                                                     found = true;
-                                                    Guid id = clip.id;
                                                     break;
                                                 }
                                             }

@@ -232,8 +232,7 @@ namespace PluralEyesVegas9
                             break;
                         case 1: // exit with error message
                             this._error = true;
-                            System.Text.UTF8Encoding g = new UTF8Encoding();
-                            theMessage = g.GetString(this._lastErrorMessage).TrimEnd("\0".ToCharArray());
+                            theMessage = Encoding.UTF8.GetString(this._lastErrorMessage).TrimEnd("\0".ToCharArray());
                             break;
                         case 2: // no clips
                             this._error = true;
