@@ -761,16 +761,16 @@ namespace PluralEyesEdius
                 LogMessage("PluralEyes EDIUS: AppCast version: " + pEnclosure.GetAttribute("appcast:version") + "\n");
 
                 // Compare the release version in the AppCast with the app's own release version.
-                int num = System.Convert.ToInt32(sVersion);
+                int nVersion = System.Convert.ToInt32(sVersion);
                 // The feed version is compared with the assembly's Build number only. For example,
                 // an appcast version of "412" against Build 410 shows the release notes. A missing
                 // element or a non-numeric version throws, and the exception is logged below.
-                if (num > System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.Build)
+                if (nVersion > System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.Build)
                 {
                     System.Xml.XmlElement pReleaseNotes = (System.Xml.XmlElement)doc.SelectSingleNode(".//releaseNotesLink");
                     string url = pReleaseNotes.InnerText;
-                    ReleaseNotesForm Form3 = new ReleaseNotesForm(url);
-                    Form3.Show();
+                    ReleaseNotesForm releaseNotesForm = new ReleaseNotesForm(url);
+                    releaseNotesForm.Show();
                 }
 
             }
