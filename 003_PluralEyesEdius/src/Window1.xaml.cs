@@ -51,8 +51,7 @@ namespace PluralEyesEdius
         private void LogMessage(string sMsg)
         {
             // Every line from this window carries the "PEPPWin " prefix in the shared log.
-            string sMsgPEPPWinVersion = "PEPPWin " + sMsg;
-            MGDFCPOM.MGXmeml.LogMessage(sMsgPEPPWinVersion);
+            MGDFCPOM.MGXmeml.LogMessage("PEPPWin " + sMsg);
             
         }
 
