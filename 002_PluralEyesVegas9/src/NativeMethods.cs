@@ -24,7 +24,7 @@ namespace PluralEyesVegas9
 
         public static void LogString(byte[] msg)
         {
-            LogStringZ(Z(msg));
+            LogStringZ(NulTerminated(msg));
         }
 
         [DllImport("hydra")]
@@ -44,7 +44,7 @@ namespace PluralEyesVegas9
         public static int Hydra2Main(byte[] request, byte[] results, byte[] logPath, ProgressDelegate progress,
             IntPtr user, byte[] lastError)
         {
-            return Hydra2MainZ(Z(request), results, Z(logPath), progress, user, lastError);
+            return Hydra2MainZ(NulTerminated(request), results, NulTerminated(logPath), progress, user, lastError);
         }
 
         [DllImport("hydra")]
@@ -54,11 +54,11 @@ namespace PluralEyesVegas9
         [return: MarshalAs(UnmanagedType.Bool)]
         public static extern bool IsWow64Process(IntPtr hProcess, [MarshalAs(UnmanagedType.Bool)] out bool wow64Process);
 
-        private static byte[] Z(byte[] text)
+        private static byte[] NulTerminated(byte[] text)
         {
-            byte[] z = new byte[text.Length + 1];
-            Buffer.BlockCopy(text, 0, z, 0, text.Length);
-            return z;
+            byte[] terminated = new byte[text.Length + 1];
+            Buffer.BlockCopy(text, 0, terminated, 0, text.Length);
+            return terminated;
         }
     }
 }

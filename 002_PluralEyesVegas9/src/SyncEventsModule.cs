@@ -321,11 +321,11 @@ namespace PluralEyesVegas9
         /// </summary>
         public bool GetInOutPoints(TrackEvent evnt, out long inPoint, out long outPoint)
         {
-            Media itm = evnt.ActiveTake.Media;
+            Media media = evnt.ActiveTake.Media;
             inPoint = evnt.ActiveTake.Offset.FrameCount;
-            if (itm.IsSubclip())
+            if (media.IsSubclip())
             {
-                Subclip subclip = (Subclip)itm;
+                Subclip subclip = (Subclip)media;
                 inPoint += subclip.Start.FrameCount;
             }
             outPoint = inPoint + evnt.Length.FrameCount;
@@ -990,9 +990,9 @@ namespace PluralEyesVegas9
                             {
                                 // The new tracks take the indices after the last existing track.
                                 // They are added to the project only when events are being moved.
-                                int num = _vegas.Project.Tracks.Count;
-                                Track videoTrack = new VideoTrack(num, "Moved Events");
-                                Track audioTrack = new AudioTrack(num + 1, "Moved Events");
+                                int trackCount = _vegas.Project.Tracks.Count;
+                                Track videoTrack = new VideoTrack(trackCount, "Moved Events");
+                                Track audioTrack = new AudioTrack(trackCount + 1, "Moved Events");
                                 Timecode insertionPoint = timeLimit;
                                 List<TrackEvent> trkEvents = new List<TrackEvent>();
                                 if (performTruncation)

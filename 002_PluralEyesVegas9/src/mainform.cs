@@ -90,17 +90,17 @@ namespace PluralEyesVegas9
                 doc.LoadXml(args.Result);
 
                 // select the element of the outer xml node
-                XmlElement source = (XmlElement)doc.SelectSingleNode(".//enclosure");
-                string serverVersion = source.GetAttribute("appcast:version");
-                this.logger.LogStringB("AppCast version: " + source.GetAttribute("appcast:version") + "\n");
+                XmlElement enclosure = (XmlElement)doc.SelectSingleNode(".//enclosure");
+                string serverVersion = enclosure.GetAttribute("appcast:version");
+                this.logger.LogStringB("AppCast version: " + enclosure.GetAttribute("appcast:version") + "\n");
 
                 int serverInt = System.Convert.ToInt32(serverVersion);
 
                 if (serverInt > AppInfo.Build)
                 {
                     // get release notes url
-                    XmlElement source2 = (XmlElement)doc.SelectSingleNode(".//releaseNotesLink");
-                    string rnURL = source2.InnerText;
+                    XmlElement releaseNotesLink = (XmlElement)doc.SelectSingleNode(".//releaseNotesLink");
+                    string rnURL = releaseNotesLink.InnerText;
 
                     // show release notes form. It will do by opening the url in a web browser control.
                     using (ReleaseNotesForm rnf = new ReleaseNotesForm(rnURL))

@@ -121,14 +121,14 @@ namespace PluralEyesVegas9
             this._cancelled = true;
         }
 
-        private unsafe int SetProgress(float p, IntPtr q)
+        private unsafe int SetProgress(float fraction, IntPtr stage)
         {
             if (this.IsDisposed)
                 return 0;
 
-            _progressTitleCurrent = Marshal.ReadInt32(q);
+            _progressTitleCurrent = Marshal.ReadInt32(stage);
 
-            int integerProgress = (int)Math.Floor((p * 100.0) + 0.5);
+            int integerProgress = (int)Math.Floor((fraction * 100.0) + 0.5);
             if (integerProgress > 100)
             {
                 integerProgress = 100;
