@@ -137,9 +137,9 @@ namespace MGDFCPOM
                     Report(callback, fraction, PPMSG_PHASE_PROGRESS | Marshal.ReadInt32(stage), null);
                     return m_Xmeml.Cancelled ? 1 : 0;
                 };
-                int result = NativeMethods.Hydra2Main(NativeMethods.Z(request), results, NativeMethods.Z(MGXmeml.LogPath), progress, IntPtr.Zero, lastError);
+                int result = NativeMethods.Hydra2Main(NativeMethods.ToNulTerminated(request), results, NativeMethods.ToNulTerminated(MGXmeml.LogPath), progress, IntPtr.Zero, lastError);
                 GC.KeepAlive(progress);
-                MGXmeml.LogMessage("MGDFCPOM: engine result " + result + "\n" + NativeMethods.FromZ(results));
+                MGXmeml.LogMessage("MGDFCPOM: engine result " + result + "\n" + NativeMethods.FromNulTerminated(results));
 
                 if (result == HYDRA_CANCELED || m_Xmeml.Cancelled)
                 {
@@ -147,7 +147,7 @@ namespace MGDFCPOM
                 }
                 else if (result == HYDRA_ERROR)
                 {
-                    message = NativeMethods.FromZ(lastError);
+                    message = NativeMethods.FromNulTerminated(lastError);
                 }
                 else if (result == HYDRA_NOCLIPS)
                 {
@@ -160,7 +160,7 @@ namespace MGDFCPOM
                 }
                 else
                 {
-                    Move(NativeMethods.FromZ(results), clips);
+                    Move(NativeMethods.FromNulTerminated(results), clips);
                     status = PPMSG_PHASE_FINISHED;
                     if (result == HYDRA_OVERLAPS)
                     {
@@ -317,7 +317,7 @@ namespace MGDFCPOM
             IntPtr text = IntPtr.Zero;
             if (message != null)
             {
-                byte[] bytes = NativeMethods.Z(message);
+                byte[] bytes = NativeMethods.ToNulTerminated(message);
                 text = Marshal.AllocHGlobal(bytes.Length);
                 Marshal.Copy(bytes, 0, text, bytes.Length);
             }

@@ -22,7 +22,7 @@ namespace MGDFCPOM
 
         static MGXmeml()
         {
-            NativeMethods.InitLogging(NativeMethods.Z(s_LogPath));
+            NativeMethods.InitLogging(NativeMethods.ToNulTerminated(s_LogPath));
         }
 
         private MGXmeml(XmlDocument document)
@@ -74,7 +74,7 @@ namespace MGDFCPOM
 
         public static void LogMessage(string text)
         {
-            NativeMethods.LogString(NativeMethods.Z(text));
+            NativeMethods.LogString(NativeMethods.ToNulTerminated(text));
         }
 
         /// <summary>

@@ -34,7 +34,7 @@ namespace MGDFCPOM
         /// <summary>
         /// The UTF-8 bytes of the text with the NUL that ends it.
         /// </summary>
-        internal static byte[] Z(string text)
+        internal static byte[] ToNulTerminated(string text)
         {
             return Encoding.UTF8.GetBytes(text + "\0");
         }
@@ -42,7 +42,7 @@ namespace MGDFCPOM
         /// <summary>
         /// The text up to the first NUL of a buffer the engine filled.
         /// </summary>
-        internal static string FromZ(byte[] buffer)
+        internal static string FromNulTerminated(byte[] buffer)
         {
             int end = Array.IndexOf(buffer, (byte)0);
             return Encoding.UTF8.GetString(buffer, 0, end < 0 ? buffer.Length : end);
