@@ -808,15 +808,15 @@ namespace PluralEyesVegas9
 
                                         // Read in track number
                                         str = results.ReadLine();
-                                        int track;
-                                        ok = Int32.TryParse(str, out track);
+                                        int trackIndex;
+                                        ok = Int32.TryParse(str, out trackIndex);
                                         if (!ok)
                                         {
                                             throw new MyException("Not a valid track number: " + str);
                                         }
                                         str = results.ReadLine();
-                                        int evnt;
-                                        ok = Int32.TryParse(str, out evnt);
+                                        int eventIndex;
+                                        ok = Int32.TryParse(str, out eventIndex);
                                         if (!ok)
                                         {
                                             throw new MyException("Not a valid track number: " + str);
@@ -868,7 +868,7 @@ namespace PluralEyesVegas9
                                                     break;
                                             }
                                         }
-                                        group.Add(new Clip(id, track, evnt, offset));
+                                        group.Add(new Clip(id, trackIndex, eventIndex, offset));
                                     }
                                     groups.Add(group);
                                 }

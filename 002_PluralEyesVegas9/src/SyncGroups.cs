@@ -10,16 +10,16 @@ namespace PluralEyesVegas9
     public class Clip
     {
         public Guid id;
-        public int track;
-        public int evnt;
+        public int trackIndex;
+        public int eventIndex;
         public Timecode offset;
         public bool markedForDeletion;
 
-        public Clip(Guid id, int track, int evnt, Timecode offset)
+        public Clip(Guid id, int trackIndex, int eventIndex, Timecode offset)
         {
             this.id = id;
-            this.track = track;
-            this.evnt = evnt;
+            this.trackIndex = trackIndex;
+            this.eventIndex = eventIndex;
             this.offset = offset;
         }
     }
