@@ -11,12 +11,12 @@ Partial Public Class ProductActivation
 
     Private Sub btnContinue_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnContinue.Click
 
-        ' Screens handled here: 0 start options, 6 trial options with deactivation, 4 registration
-        ' form, 7 deactivation. Other modes do nothing on Continue.
+        ' Screens handled here: the start options, the trial options with deactivation, the
+        ' registration form and deactivation. Other modes do nothing on Continue.
         Select Case ScreenMode
-            Case Is = 0
+            Case Is = Mode.ActivationRequired
                 If optActivate.Checked = True Then
-                    ScreenMode = 1
+                    ScreenMode = Mode.ActivateApplication
                     ScreenSetup()
                 ElseIf optTry.Checked = True Then
                     Try
@@ -26,7 +26,7 @@ Partial Public Class ProductActivation
                         Exit Sub
                     End Try
                     CloseDown()
-                    ScreenMode = 5
+                    ScreenMode = Mode.TryApplication
                     ScreenSetup()
                 ElseIf optBuy.Checked = True Then
                     Try
@@ -37,9 +37,9 @@ Partial Public Class ProductActivation
                     ' The dialog closes whether or not the purchase page could be opened.
                     CloseDown()
                 End If
-            Case Is = 6
+            Case Is = Mode.TrialApplication
                 If optTrialActivate.Checked = True Then
-                    ScreenMode = 1
+                    ScreenMode = Mode.ActivateApplication
                     ScreenSetup()
                 ElseIf optTrialTry.Checked = True Then
                     Try
@@ -49,7 +49,7 @@ Partial Public Class ProductActivation
                         Exit Sub
                     End Try
                     CloseDown()
-                    ScreenMode = 5
+                    ScreenMode = Mode.TryApplication
                     ScreenSetup()
                 ElseIf optTrialBuy.Checked = True Then
                     Try
@@ -59,25 +59,26 @@ Partial Public Class ProductActivation
                     End Try
                     CloseDown()
                 ElseIf optTrialDeactivate.Checked = True Then
-                    ScreenMode = 7
+                    ScreenMode = Mode.DeactivateApplication
                     ScreenSetup()
                     btnBack.Visible = True
                 End If
-            Case Is = 4
+            Case Is = Mode.RegisterApplication
                 Dim blnRegError As Boolean
-                ' True goes to screen 2. False with a validation error stays on screen 4 so the
-                ' marked fields can be corrected. Any other False goes to screen 3.
+                ' True goes to the successful activation screen. False with a validation error
+                ' stays on the registration form so the marked fields can be corrected. Any other
+                ' False goes to the unsuccessful activation screen.
                 If (Registration_Process(blnRegError) = True) Then
-                    ScreenMode = 2
+                    ScreenMode = Mode.SuccessfulActivation
                     tblPanel1.Visible = False
                     ScreenSetup()
                 Else
                     If Not blnRegError Then
-                        ScreenMode = 3
+                        ScreenMode = Mode.UnsuccessfulActivation
                         ScreenSetup()
                     End If
                 End If
-            Case Is = 7
+            Case Is = Mode.DeactivateApplication
                 If optDeactivateNo.Checked = True Then
                     Try
                         RunApplication()
@@ -656,13 +657,14 @@ Partial Public Class ProductActivation
     End Sub
 
     Private Sub lnklblManualDeactivation_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnklblManualDeactivation.LinkClicked
-        ' Activation methods 0 and 2 use screen 9, and 1 and 3 use screen 12. Any other value
-        ' keeps the current mode, but the screen is still set up again.
+        ' Activation methods 0 and 2 use the manual deactivation screen, and 1 and 3 the export
+        ' certificate screen. Any other value keeps the current mode, but the screen is still set
+        ' up again.
         Select Case workGetActivationMethod
             Case 0, 2
-                ScreenMode = 9
+                ScreenMode = Mode.ManualDeactivation
             Case 1, 3
-                ScreenMode = 12
+                ScreenMode = Mode.ExportCertificate
         End Select
         ScreenSetup()
     End Sub
