@@ -87,7 +87,7 @@ Partial Public Class ProductActivation
                     End Try
                     CloseDown()
                 ElseIf optDeactivateYes.Checked = True Then
-                    Dim nResult, nReturnCode As Integer, strDeactivate As String
+                    Dim nCounter, nReturnCode As Integer, strDeactivate As String
 
                     strDeactivate = oProductActivation.RemoveDelimiters(txtDeactivateLN.Text)
                     ' After delimiters are removed the number must be all digits and 15 or 18
@@ -102,9 +102,9 @@ Partial Public Class ProductActivation
                         PanelProgress.Visible = False
                         Timer1.Enabled = True
                         Application.DoEvents()
-                        For nResult = 1 To 100
+                        For nCounter = 1 To 100
                             Application.DoEvents()
-                        Next nResult
+                        Next nCounter
                         Try
                             nReturnCode = oProductActivation.nReturnLicense(strDeactivate)
 
@@ -372,7 +372,7 @@ Partial Public Class ProductActivation
 
         SetupWebProxy(oCA)
         Dim Activation_DataTemp As String
-        Dim Data_License1 As String
+        Dim Data_LicenseNumber As String
         Dim ctx_control As Control
         Dim ExError As ApplicationException
         ' These start as empty controls, not Nothing, so the password comparison and the username
@@ -385,8 +385,8 @@ Partial Public Class ProductActivation
         Dim row As DataRow
         Dim strRegMessage As String
         Dim blnRegActivation As Boolean = False
-        Dim Data_MachineKey As String
-        Dim strXmlDataDefEncrypt As String
+        Dim Data_ComputerID As String
+        Dim strActDataEncrypt As String
         Dim ctl As Control
 
 
@@ -397,7 +397,7 @@ Partial Public Class ProductActivation
         ' tblPanel1.Controls under Mono, which the loop then reaches without end.)
         ErrorProvider1.Clear()
         pRegErrFlag = False
-        Dim KeepDataTryEncrypt As String
+        Dim strRegDataEncrypt As String
         For Each ctx_control In tblPanel1.Controls
             Application.DoEvents()
             'Store password fields
@@ -513,8 +513,8 @@ Partial Public Class ProductActivation
 
         'Assign Productkey
         'Make sure that the licensenumber is stripped of of any layout characters ( '-' )
-        Data_License1 = oProductActivation.RemoveDelimiters(txtLicense.Text)
-        Dim nReturnCode As Integer = 0, strData_MachineKey As String = ""
+        Data_LicenseNumber = oProductActivation.RemoveDelimiters(txtLicense.Text)
+        Dim nReturnCode As Integer = 0, strData_InstallationID As String = ""
 
 
         'complete activation
@@ -522,7 +522,7 @@ Partial Public Class ProductActivation
         Try
             ' Both ID calls must return 0; a non-zero code or an exception becomes an
             ' ApplicationException that propagates to the caller.
-            nReturnCode = oProductActivation.nDisplayInstallationID(strData_MachineKey)
+            nReturnCode = oProductActivation.nDisplayInstallationID(strData_InstallationID)
             If nReturnCode <> 0 Then
                 strRegMessage = "nDisplayInstallationID: Execution error [ returnResult=" & nReturnCode.ToString & "]"
             End If
@@ -536,10 +536,10 @@ Partial Public Class ProductActivation
         End If
 
         ' strRegMessage is still empty here, because a non-empty message has already thrown above.
-        Data_MachineKey = ""
+        Data_ComputerID = ""
         nReturnCode = 0
         Try
-            nReturnCode = oProductActivation.nGetComputerID(Data_MachineKey)
+            nReturnCode = oProductActivation.nGetComputerID(Data_ComputerID)
             If nReturnCode <> 0 Then
                 strRegMessage = "nGetComputerID: Execution error [ returnResult=" & nReturnCode.ToString & "]"
             End If
@@ -554,15 +554,15 @@ Partial Public Class ProductActivation
 
 
         ' The order is installation ID, licence number, computer ID, with no separators.
-        Activation_DataTemp = strData_MachineKey & Data_License1 & Data_MachineKey
-        KeepDataTryEncrypt = oProductActivation.Encrypt(sw.ToString)
-        strXmlDataDefEncrypt = oProductActivation.Encrypt(Activation_DataTemp)
+        Activation_DataTemp = strData_InstallationID & Data_LicenseNumber & Data_ComputerID
+        strRegDataEncrypt = oProductActivation.Encrypt(sw.ToString)
+        strActDataEncrypt = oProductActivation.Encrypt(Activation_DataTemp)
         Application.DoEvents()
 
 
         'Register Activation
         Try
-            oCA.RegActivate(KeepDataTryEncrypt, strXmlDataDefEncrypt)
+            oCA.RegActivate(strRegDataEncrypt, strActDataEncrypt)
         Catch ex As Exception
             ' A failed registration call returns False with pRegErrFlag unchanged, so the caller
             ' moves on to screen 3 instead of staying on the form.
@@ -660,7 +660,7 @@ Partial Public Class ProductActivation
         ' Activation methods 0 and 2 use the manual deactivation screen, and 1 and 3 the export
         ' certificate screen. Any other value keeps the current mode, but the screen is still set
         ' up again.
-        Select Case workGetActivationMethod
+        Select Case ActivationMethod
             Case 0, 2
                 ScreenMode = Mode.ManualDeactivation
             Case 1, 3

@@ -95,7 +95,7 @@ Partial Public Class ProductActivation
     ''' <summary>
     ''' Starts at 0 explicitly; any meaning given to 0 must stay in step with this initial value.
     ''' </summary>
-    Private workGetActivationMethod As Integer = 0
+    Private ActivationMethod As Integer = 0
     ''' <summary>
     ''' Starts False, so deactivation is off until something sets it.
     ''' </summary>
@@ -124,7 +124,7 @@ Partial Public Class ProductActivation
         Try
             oProductActivation.nGetHostName()
             oProductActivation.nAuditLicense(pLicenseState)
-            workGetActivationMethod = oProductActivation.nGetActivationMethod()
+            ActivationMethod = oProductActivation.nGetActivationMethod()
         Catch ex As ApplicationException
             MessageBox.Show(ex.Message, My.Settings.CA_Information)
         End Try
