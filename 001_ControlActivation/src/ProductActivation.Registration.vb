@@ -284,7 +284,7 @@ Partial Public Class ProductActivation
                     ' maxlength must be present and numeric for field types 1, 3 and 4, or this
                     ' assignment throws.
                     DirectCast(c, TextBox).MaxLength = row.Item("maxlength")
-                    DirectCast(c, TextBox).Tag = row.Item("Displayname").ToString & "|" & row.Item("Manditory").ToString & "|" & row.Item("Fieldname").ToString
+                    c.Tag = row.Item("Displayname").ToString & "|" & row.Item("Manditory").ToString & "|" & row.Item("Fieldname").ToString
                     ctl_Label.Text = row.Item("Displayname").ToString
                     ctl_Label.Margin = New Padding(5, 6, 0, 0)
                     c.Margin = New Padding(10, 0, 100, 0)
@@ -294,7 +294,7 @@ Partial Public Class ProductActivation
                 Case Is = "2"
                     c = New ComboBox
                     Dim ctl_Label As New Label
-                    DirectCast(c, ComboBox).Tag = row.Item("Displayname").ToString & "|" & row.Item("Manditory").ToString & "|" & row.Item("Fieldname").ToString
+                    c.Tag = row.Item("Displayname").ToString & "|" & row.Item("Manditory").ToString & "|" & row.Item("Fieldname").ToString
                     ctl_Label.Text = row.Item("Displayname").ToString
                     Dim strReturnData As String
                     'Load comboboxes using webservice returning xml
@@ -321,7 +321,7 @@ Partial Public Class ProductActivation
                     c = New TextBox
                     Dim ctl_Label As New Label
                     DirectCast(c, TextBox).MaxLength = row.Item("maxlength")
-                    DirectCast(c, TextBox).Tag = row.Item("Displayname").ToString & "|" & row.Item("Manditory").ToString & "|" & row.Item("Fieldname").ToString
+                    c.Tag = row.Item("Displayname").ToString & "|" & row.Item("Manditory").ToString & "|" & row.Item("Fieldname").ToString
                     ctl_Label.Text = row.Item("Displayname").ToString
                     ctl_Label.Margin = New Padding(5, 6, 0, 0)
                     c.Margin = New Padding(10, 0, 100, 0)
@@ -333,7 +333,7 @@ Partial Public Class ProductActivation
                     DirectCast(c, TextBox).MaxLength = row.Item("maxlength")
 
                     DirectCast(c, TextBox).PasswordChar = "*"
-                    DirectCast(c, TextBox).Tag = row.Item("Displayname").ToString & "|" & row.Item("Manditory").ToString & "|" & row.Item("Fieldname").ToString
+                    c.Tag = row.Item("Displayname").ToString & "|" & row.Item("Manditory").ToString & "|" & row.Item("Fieldname").ToString
                     ctl_Label.Text = row.Item("Displayname").ToString
                     ctl_Label.Margin = New Padding(5, 6, 0, 0)
                     c.Margin = New Padding(10, 0, 100, 0)
@@ -342,8 +342,8 @@ Partial Public Class ProductActivation
                 Case Is = "5"
                     c = New System.Windows.Forms.CheckBox
                     Dim ctl_Label As New Label
-                    DirectCast(c, CheckBox).Tag = row.Item("Displayname").ToString & "|" & row.Item("Manditory").ToString & "|" & row.Item("Fieldname").ToString
-                    DirectCast(c, CheckBox).Text = row.Item("Displayname").ToString
+                    c.Tag = row.Item("Displayname").ToString & "|" & row.Item("Manditory").ToString & "|" & row.Item("Fieldname").ToString
+                    c.Text = row.Item("Displayname").ToString
                     ' The empty label keeps the label/control pairs aligned in the two table
                     ' columns.
                     ctl_Label.Text = ""
@@ -417,7 +417,7 @@ Partial Public Class ProductActivation
             End If
             'Check for mandatory control
             If TypeOf ctx_control Is TextBox Then
-                If DirectCast(ctx_control, TextBox).Text = "" Then
+                If ctx_control.Text = "" Then
                     If strControlTagValue(1) = "1" Then
                         ErrorProvider1.SetError(ctx_control, My.MySettings.Default.CA_Registration_Mandatory_Text)
                         pRegErrFlag = True
@@ -479,7 +479,7 @@ Partial Public Class ProductActivation
                 End If
                 If TypeOf ctx_control Is TextBox Then
                     If row.Item("Displayname").ToString = strControlTagValue(0) Then
-                        row.Item("value") = DirectCast(ctx_control, TextBox).Text
+                        row.Item("value") = ctx_control.Text
                         Exit For
                     End If 'row.Item("Displayname").ToString
                 End If 'TypeOf ctx_control Is TextBox
