@@ -175,25 +175,15 @@ Public Class Status
 
             'If the following code is reached, all the proxy details are valid
             'So save the proxy details
-            Dim proxyServerNameOrAddress As String
-            Dim proxyPortNumber As Int32
-            Dim authenticationUserName As String
-            Dim authenticationPassword As String
-
-            'Extract the values from the form controls
-            proxyServerNameOrAddress = proxyPort
-            proxyPortNumber = portNumber
-            authenticationUserName = proxyUsername
-            authenticationPassword = proxyPassword
             'Save the proxy information to file
-            oProductActivation.SaveProxyFile(proxyServerNameOrAddress, proxyPortNumber, authenticationUserName, authenticationPassword)
+            oProductActivation.SaveProxyFile(proxyPort, portNumber, proxyUsername, proxyPassword)
             'Copy the proxy information to global variables
-            oProductActivation.ProxyPort = proxyServerNameOrAddress
+            oProductActivation.ProxyPort = proxyPort
             ' The proxy file is written first, then the globals are updated, so the current
             ' session uses the same values that were saved.
-            oProductActivation.PortNumber = proxyPortNumber
-            oProductActivation.ProxyUsername = authenticationUserName
-            oProductActivation.ProxyPassword = authenticationPassword
+            oProductActivation.PortNumber = portNumber
+            oProductActivation.ProxyUsername = proxyUsername
+            oProductActivation.ProxyPassword = proxyPassword
         Else
             'Proxy not to be used
             oProductActivation.DeleteProxyFile()
