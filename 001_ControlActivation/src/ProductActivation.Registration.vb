@@ -214,8 +214,8 @@ Partial Public Class ProductActivation
         Timer1.Enabled = True
         oCA.Timeout = 600000
 
-        Dim strXmlDataDef, strRegDef As String, ExError As ApplicationException
-        Dim SReader, SReader2 As System.IO.StringReader
+        Dim strRegDef As String, ExError As ApplicationException
+        Dim SReader As System.IO.StringReader
         Dim SLicenseNumber As String = oProductActivation.RemoveDelimiters(txtLicense.Text)
 
         Try
@@ -235,14 +235,10 @@ Partial Public Class ProductActivation
         ds.ReadXml(SReader, XmlReadMode.ReadSchema)
 
 
-        Dim n As Integer
-
         '//Loop though all rows, assign control to be added to tplPanel1
-        n = 0
         Dim c As Control
 
         Dim row As DataRow
-        Dim cl_label As Label
         ' Clearing first stops a rebuild from duplicating the fields.
         tblPanel1.Controls.Clear()
 
@@ -387,7 +383,6 @@ Partial Public Class ProductActivation
         Dim blnRegActivation As Boolean = False
         Dim Data_ComputerID As String
         Dim strActDataEncrypt As String
-        Dim ctl As Control
 
 
         Timer1.Enabled = True     ' Start the time (progress bar)
@@ -607,11 +602,9 @@ Partial Public Class ProductActivation
         ' carry Text; only the text is kept, not the value.
         While xr.Read()
             Dim curtext As String
-            Dim curval As String
             Select Case xr.NodeType
                 Case XmlNodeType.Element
                     curtext = xr.GetAttribute("Text")
-                    curval = xr.GetAttribute("Value")
                     If xr.HasAttributes Then
                         cb.Items.Add(curtext)
                     End If
