@@ -2,10 +2,10 @@ Imports System.ComponentModel
 Imports System.IO
 
 ''' <summary>
-''' Each screen's job from the program's start, with the licence library's stand-in, which refuses
-''' every activation and return.
+''' What each screen does, from the program's start, with the licence library's stand-in, which
+''' refuses every activation and return.
 ''' </summary>
-Public Class JobTests
+Public Class ScreenTests
 
     Private Shared Function OnActivateScreen() As ProductActivation
         Dim form = Open()
