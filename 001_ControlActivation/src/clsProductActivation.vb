@@ -1231,13 +1231,13 @@ Public Class clsProductActivation
         End Try
 
         'ByDefinition: 0.0.0
-        Dim lLen As String = lReturnCode.ToString
+        Dim lVersionDigits As String = lReturnCode.ToString
 
         ' Takes the first three decimal digits of the version number as major.minor.patch, so
         ' 593 becomes "5.9.3". Digits after the third are not shown. A value with fewer than
         ' three characters makes Substring throw ArgumentOutOfRangeException. A negative value
         ' puts '-' in the first position.
-        mVersion = lLen.Substring(0, 1) & "." & lLen.Substring(1, 1) & "." & lLen.Substring(2, 1)
+        mVersion = lVersionDigits.Substring(0, 1) & "." & lVersionDigits.Substring(1, 1) & "." & lVersionDigits.Substring(2, 1)
 
         nReturnVersion = lReturnCode
     End Function
